@@ -148,7 +148,7 @@ Public Class MainForm
     End Sub
 
     Private Sub thePhone_OnError(ByVal what As NbxPhone.NBXPHONE_ERROR, ByVal message As String) Handles thePhone.OnError
-        If what = NbxPhone.NBXPHONE_ERROR.Dialed_911 Then
+        If what = NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_WOULDHAVEDIALED911 Then
             NotifyIcon1.ShowBalloonTip("2000", "Would have dialed 911", "The number you supplied, " & message & ", would have been interpreted by the phone system as 911. Please check your phone number and your dialing rules and try again.", ToolTipIcon.Warning)
         Else
             NotifyIcon1.ShowBalloonTip("2000", "NBX OCP Error", message & vbCr & vbLf & "Code: " & what.ToString, ToolTipIcon.Error)
@@ -374,7 +374,7 @@ Public Class MainForm
         idleState = ICONSTATE.ICONSTATE_GREEN
         ' If a call is already in progress, the user is asked first. Only a Yes answer calls
         ' Answer(True), which drops the current call and picks up the new one.
-        If thePhone.Answer() = NbxPhone.NBXPHONE_ERROR.Already_On_Call Then
+        If thePhone.Answer() = NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_WOULDDISCONNECTCURRENTCALL Then
             If MsgBox("End current phone call?", MsgBoxStyle.YesNoCancel, "Please verify") = vbYes Then
                 thePhone.Answer(True)
                 If Not IsNothing(pop) Then pop.Hide()
@@ -707,7 +707,7 @@ Public Class MainForm
             body &= "Stack trace: " & ex.StackTrace
 
             Dim mail As New MailMessage("ocperror@company.example", "softwarebug@company.example", "OCP ERROR - " & My.Computer.Name, body)
-            Dim smtp As New SmtpClient("192.168.1.20")
+            Dim smtp As New SmtpClient(My.Settings.errorMailServer)
             smtp.Send(mail)
         End If
     End Sub

@@ -898,7 +898,7 @@ Public Class SerialSource
                 startPos = line.IndexOf(".wav", startPos) + 9
                 endPos = line.IndexOf("Content-Type: application/octet-stream", startPos) - 2
                 line = line.Substring(startPos, (endPos - startPos + 1))
-                messageBytes = Convert.FromBase64String(line)
+                messageBytes = System.Convert.FromBase64String(line)
 
                 My.Computer.FileSystem.WriteAllBytes(path & stamp & Trim(Str(i)) + ".wav", messageBytes, False)
                 If _

@@ -746,8 +746,8 @@ Public Class NbxPhone
                             aregistrykey.Close()
                             aregistrykey = Nothing
 
-                            ' Entries from every rule subkey read so far are added to
-                            ' AllDialables.
+                            ' AllDialables holds this rule's own dial strings only.
+                            AllDialables = Globalization.NullString
                             For Each ds As String In Dialables
                                 AllDialables = AllDialables & ds & " "
 
@@ -756,7 +756,7 @@ Public Class NbxPhone
                             ' A rule applies only when its area code equals the dialed one; for a
                             ' seven-digit number that is the local marker. The prefix-gated cases
                             ' (seven-digit, ten-digit, full-digit, long-distance prefix) apply
-                            ' only when the prefix appears in the joined list; otherwise the walk
+                            ' only when the prefix appears in this rule's joined list; otherwise the walk
                             ' moves to the next subkey. Cases that clear ThisAreaCode leave the
                             ' area code out of the dial string, and the ones that keep it dial it
                             ' in full.

@@ -129,8 +129,8 @@ Namespace SollaRio
                     collected &= m_Pending.Substring(0, at)
                     m_Pending = m_Pending.Substring(at + marker.Length)
                     found = True
-                    If Not SkipPrompts OrElse Not Receive(QuietTime) Then Exit Do
-                ElseIf Not Receive(CInt((deadline - Now).TotalMilliseconds)) Then
+                    If Not SkipPrompts Then Exit Do
+                ElseIf Not Receive(If(found, QuietTime, CInt((deadline - Now).TotalMilliseconds))) Then
                     Exit Do
                 End If
             Loop

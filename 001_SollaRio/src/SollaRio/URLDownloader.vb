@@ -18,9 +18,9 @@ Public Class URLDownloader
     '''  Starts downloading the specified URL as text; progress and the result are reported through the Status event
     ''' </summary>
     ''' <param name="URL">The URL to Download</param>
-    ''' <returns>BADPAGE</returns>
+    ''' <returns>DOWNLOADING once the download has started, BADPAGE when it cannot start</returns>
     Public Function DownloadAsString(ByVal URL As String) As DownloaderResponse
-        Dim ToReturn As DownloaderResponse = DownloaderResponse.BADPAGE
+        Dim ToReturn As DownloaderResponse = DownloaderResponse.DOWNLOADING
 
         Try
             theWebClient.DownloadStringAsync(New Uri(URL))

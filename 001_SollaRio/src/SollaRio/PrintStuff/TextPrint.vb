@@ -91,7 +91,7 @@ Public Class TextPrint
 
         'Berechnet die Größe des Strings, der in die Zeile passt...
         e.Graphics.MeasureString(
-                Mid(m_Text, Me.UpgradeZeros(Me.currentChar)),
+                Mid(m_Text, Me.currentChar + 1),
                 textFont,
                 strRegion,
                 textFormat,
@@ -100,7 +100,7 @@ Public Class TextPrint
 
         'Druckt den String...
         e.Graphics.DrawString(
-                Mid(m_Text, Me.UpgradeZeros(Me.currentChar)),
+                Mid(m_Text, Me.currentChar + 1),
                 textFont,
                 Brushes.Black,
                 rectPrintingArea,

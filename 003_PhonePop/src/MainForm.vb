@@ -188,10 +188,9 @@ Public Class MainForm
         ' list order decides which rule wins.
         If My.Settings.disableTransferRules = False And Not thePhone.OnCall Then
             For Each rule As TransferRule In TransferRules
-                ' CallFrom is a wildcard pattern: "*" becomes "\d+" and "?" becomes "\d", so
-                ' "555*" matches "5551234". The regex is not anchored, so it can match anywhere
-                ' inside the trimmed caller ID.
-                If Regex.IsMatch(Trim(CallerID), rule.CallFrom.Replace("*", "\d+").Replace("?", "\d")) AndAlso _
+                ' CallFrom is a wildcard pattern over the whole trimmed caller ID: "*" becomes "\d+"
+                ' and "?" becomes "\d", so "555*" matches "5551234" but not "9995551234".
+                If Regex.IsMatch(Trim(CallerID), "^" & rule.CallFrom.Replace("*", "\d+").Replace("?", "\d") & "$") AndAlso _
                         rule.Schedule.IsActive(mnuAway.Checked) Then
                     thePhone.Transfer(rule.CallTo, False)
                     Return
@@ -487,7 +486,10 @@ Public Class MainForm
 
     Private Sub menuSpeedDial1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuSpeedDial1.Click
         ' "Empty" is the placeholder text for an unused slot and is never dialed.
-        If menuSpeedDial1.Text <> "Empty" Then thePhone.Transfer(menuSpeedDial1.Text)
+        If menuSpeedDial1.Text <> "Empty" Then
+            idleState = ICONSTATE.ICONSTATE_GREEN
+            thePhone.Transfer(menuSpeedDial1.Text)
+        End If
     End Sub
 
     Private Sub menuSpeedDial2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuSpeedDial2.Click
@@ -610,8 +612,8 @@ Public Class MainForm
         SourceText = System.Text.RegularExpressions.Regex.Replace(SourceText, "\D", "")
         If SourceText.Length > 7 AndAlso SourceText(0) = "1" Then SourceText = SourceText.Remove(0, 1)
         ' Lengths 3 and 4 are dialed as extensions, and 7 and 10 as outside numbers. For 8 or 11
-        ' digits the first digit is dropped, but only when the second digit is 9. Any other length
-        ' only shows a balloon.
+        ' digits the first digit is dropped, but only when it is 9. Any other length only shows a
+        ' balloon.
         Select Case SourceText.Length
             Case 3
                 thePhone.Dial(SourceText)
@@ -620,7 +622,7 @@ Public Class MainForm
             Case 7
                 thePhone.Dial(SourceText)
             Case 8
-                If SourceText(1) = "9" Then
+                If SourceText(0) = "9" Then
                     SourceText = SourceText.Remove(0, 1)
                     thePhone.Dial(SourceText)
                 Else
@@ -629,7 +631,7 @@ Public Class MainForm
             Case 10
                 thePhone.Dial(SourceText)
             Case 11
-                If SourceText(1) = "9" Then
+                If SourceText(0) = "9" Then
                     SourceText = SourceText.Remove(0, 1)
                     thePhone.Dial(SourceText)
                 Else
@@ -678,6 +680,10 @@ Public Class MainForm
         If Not forceAway Then
             mnuAway.Checked = False
         End If
+    End Sub
+
+    Private Sub txtFavTransfer_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtFavTransfer.TextChanged
+        My.Settings.favTransfer = txtFavTransfer.Text
     End Sub
 
     Private Sub mnuAway_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuAway.Click

@@ -75,7 +75,7 @@ Namespace Outlook
         Public Sub Save()
             Directory.CreateDirectory(FolderOf(Me.GetType))
             If FileName = String.Empty Then FileName = Path.Combine(FolderOf(Me.GetType), Guid.NewGuid.ToString & ".xml")
-            Using file As New FileStream(FileName, FileMode.Create)
+            Using file As Xml.XmlWriter = Xml.XmlWriter.Create(FileName, New Xml.XmlWriterSettings With {.NewLineHandling = Xml.NewLineHandling.Entitize})
                 Dim serializer As New XmlSerializer(Me.GetType)
                 serializer.Serialize(file, Me)
             End Using

@@ -1,7 +1,8 @@
 ' Stand-in for TAPI 3 and the NBX phone switch behind it (JulMar.Tapi3; a device, not to be
 ' had here). The switch's lines are configured in TTapi.Lines; calls change state as a switch
 ' would and raise TE_CALLSTATE, TE_CALLNOTIFICATION and TE_CALLINFOCHANGE on the TTapi that
-' opened the line, later and on TAPI's own event thread, in the order they happened. A test or a try makes the far end call in with TAddress.OfferCall and hang
+' opened the line, on TAPI's own event thread, in the order they happened, and as from a switch
+' some milliseconds after the request that caused them. A test or a try makes the far end call in with TAddress.OfferCall and hang
 ' up with TCall.HangUpFarEnd; TTapi.Line finds the open line of an extension.
 Namespace JulMar.Tapi3
 
@@ -84,7 +85,8 @@ Namespace JulMar.Tapi3
 
         Public ReadOnly Property Addresses As New List(Of TAddress)
 
-        Private ReadOnly m_Events As New Concurrent.BlockingCollection(Of Action)
+        Private Const Latency As Integer = 30
+        Private ReadOnly m_Events As New Concurrent.BlockingCollection(Of KeyValuePair(Of Date, Action))
         Private m_Pending As Integer
 
         Public Sub Initialize()
@@ -103,15 +105,17 @@ Namespace JulMar.Tapi3
         End Property
 
         Private Sub Deliver()
-            For Each raise As Action In m_Events.GetConsumingEnumerable()
-                raise()
+            For Each raise As KeyValuePair(Of Date, Action) In m_Events.GetConsumingEnumerable()
+                Dim wait As TimeSpan = raise.Key.AddMilliseconds(Latency) - Now
+                If wait > TimeSpan.Zero Then Threading.Thread.Sleep(wait)
+                raise.Value.Invoke()
                 Threading.Interlocked.Decrement(m_Pending)
             Next
         End Sub
 
         Private Sub Post(ByVal raise As Action)
             Threading.Interlocked.Increment(m_Pending)
-            m_Events.Add(raise)
+            m_Events.Add(New KeyValuePair(Of Date, Action)(Now, raise))
         End Sub
 
         Public Sub Shutdown()

@@ -1,0 +1,227 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports JulMar.Tapi3
+Imports PhonePop.My
+
+<Collection("Windows")>
+Public Class PopupAndTrayTests
+    Implements IDisposable
+
+    Private ReadOnly app As New Licensed
+    Private ReadOnly Property Form As MainForm
+        Get
+            Return app.Form
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        app.Dispose()
+    End Sub
+
+    Private Function Ring(Optional ByVal number As String = "5551234567") As TCall
+        Dim theCall As TCall = app.Line.OfferCall(number, "LEE PAT")
+        app.Settle()
+        Return theCall
+    End Function
+
+    Private ReadOnly Property Phone As SollaRio.NbxPhone
+        Get
+            Return CType(app.Member("thePhone"), SollaRio.NbxPhone)
+        End Get
+    End Property
+
+    Private ReadOnly Property IdleState As MainForm.ICONSTATE
+        Get
+            Return CType(app.Member("idleState"), MainForm.ICONSTATE)
+        End Get
+    End Property
+
+    Private Shared Function Header(Of T As Control)() As List(Of T)
+        Return Licensed.PopupWindow.Controls.Cast(Of Control).SelectMany(Function(c) c.Controls.OfType(Of T)()).ToList
+    End Function
+
+    Private Sub ClickTheCallText()
+        Dim link As LinkLabel = Licensed.PopupWindow.Controls.Cast(Of Control).SelectMany(Function(c) c.Controls.OfType(Of LinkLabel)()).Single
+        GetType(LinkLabel).GetMethod("OnLinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(link, {New LinkLabelLinkClickedEventArgs(link.Links(0))})
+        app.Settle()
+    End Sub
+
+    <Fact>
+    Public Sub ClickingTheCallTextAnswersAndAtLevelTwoOpensTheContact()
+        MySettings.Default.popupLevel = 2
+        Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .BusinessTelephoneNumber = "(555) 123-4567"}
+        contact.Save()
+        Ring()
+        ClickTheCallText()
+        Assert.True(Phone.OnCall)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
+        Assert.Equal("Phone call from Pat Lee,5551234567", Licensed.Saved(Of Outlook.JournalItem).Single.Subject)
+        Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Text = "ContactItem")
+    End Sub
+
+    <Fact>
+    Public Sub ClickingTheCallTextDuringACallAsksBeforeDroppingIt()
+        Phone.Dial("1002")
+        app.Settle()
+        Ring()
+        Using dialogs As New Dialogs(result:=DialogResult.Yes)
+            ClickTheCallText()
+            Assert.Equal({"Please verify: End current phone call?"}, dialogs.Seen)
+        End Using
+        Assert.Equal("5551234567", Phone.CallerID)
+    End Sub
+
+    <Fact>
+    Public Sub TheImageButtonsSendTheCallToVoicemailOrTheFavouriteAndCloseHides()
+        Form.txtFavTransfer.Text = "3003"
+        Dim first As TCall = Ring()
+        Licensed.Click(Header(Of PictureBox)()(0))
+        Assert.Equal("*691001#", first.TransferredTo)
+        Dim second As TCall = Ring()
+        Licensed.Click(Header(Of PictureBox)()(1))
+        Assert.Equal("3003", second.TransferredTo)
+        Assert.Equal("3003", MySettings.Default.favTransfer)
+        Ring()
+        Licensed.Click(Header(Of Label)().First(Function(l) l.Text = "x"))
+        Assert.Null(Licensed.PopupWindow)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
+        Assert.Same(app.Member("iconGreen"), Form.NotifyIcon1.Icon)
+    End Sub
+
+    <Fact>
+    Public Sub TheOptionsMenuTransfersToTypedExtensionsAndTheRecentOnes()
+        Dim first As TCall = Ring()
+        Form.ToolStripTextBox1.Text = "2002"
+        app.Handle("ToolStripTextBox1_LostFocus")
+        Assert.Equal("2002", first.TransferredTo)
+        Assert.Equal({"2002", "Empty"}, {Form.menuSpeedDial1.Text, Form.menuSpeedDial2.Text})
+        Dim second As TCall = Ring()
+        app.Handle("menuSpeedDial1_Click")
+        Assert.Equal("2002", second.TransferredTo)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
+    End Sub
+
+    <Fact>
+    Public Sub EditContactPrefillsANewContactAndRemindMeLaterSavesAnAppointment()
+        Ring("5550001111")
+        Form.EditContactToolStripMenuItem.PerformClick()
+        Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Text = "ContactItem" AndAlso f.Controls(0).Text.Contains("BusinessTelephoneNumber: 5550001111"))
+        Assert.Equal("Phone call from 5550001111", Licensed.Saved(Of Outlook.JournalItem).Single.Subject)
+
+        Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .BusinessTelephoneNumber = "(555) 123-4567", .HomeTelephoneNumber = "(555) 222-3333"}
+        contact.Save()
+        Ring()
+        Form.MinutesToolStripMenuItem1.PerformClick()
+        Dim reminder As Outlook.AppointmentItem = Licensed.Saved(Of Outlook.AppointmentItem).Single
+        Assert.Equal("Call reminder - (555) 123-4567", reminder.Subject)
+        Assert.Equal("Pat Lee" & vbCrLf & "Business: (555) 123-4567" & vbCrLf & "Home: (555) 222-3333", reminder.Body)
+        Assert.InRange(reminder.Start, Now.AddMinutes(14), Now.AddMinutes(15))
+        Assert.True(reminder.ReminderSet)
+    End Sub
+
+    <Fact>
+    Public Sub TheTrayHangsUpShowsTheMissedCallAndCallsBack()
+        Ring().HangUpFarEnd()
+        app.Settle()
+        app.Handle("NotifyIcon1_MouseMove", Form, New MouseEventArgs(MouseButtons.None, 0, 0, 0, 0))
+        Assert.Equal({"Missed phone call", "Last missed call from 5551234567"}, Licensed.Balloon)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
+        Using dialogs As New Dialogs(result:=DialogResult.Yes)
+            app.Handle("NotifyIcon1_BalloonTipClicked")
+            Assert.Equal({"Call back?: Call 5551234567"}, dialogs.Seen)
+        End Using
+        app.Settle()
+        Assert.True(Phone.OnCall)
+        Form.HangUpToolStripMenuItem.PerformClick()
+        Assert.False(Phone.OnCall)
+        app.Settle()
+        Assert.Equal(CALL_STATE.Disconnected, app.Line.Calls.Last.CallState)
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickingTheTrayIconShowsTheWindow()
+        Assert.False(Form.Visible)
+        app.Handle("NotifyIcon1_MouseDoubleClick", Form, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
+        Assert.True(Form.Visible AndAlso Form.ShowInTaskbar)
+        Assert.Equal(FormWindowState.Normal, Form.WindowState)
+    End Sub
+
+    <Fact>
+    Public Sub AwayIsSetByHandOrByIdleTimeAndClearedByInputUnlessSetByHand()
+        app.Member("userIdleTimer") = New SollaRio.WinAPI.IdleTime(1)
+        Assert.True(Dialogs.WaitUntil(Function() Form.mnuAway.Checked))
+        Process.Start("xdotool", "mousemove_relative 5 5").WaitForExit()
+        Assert.True(Dialogs.WaitUntil(Function() Not Form.mnuAway.Checked))
+        Form.mnuAway.PerformClick()
+        Assert.True(Form.mnuAway.Checked)
+        Process.Start("xdotool", "mousemove_relative 5 5").WaitForExit()
+        Assert.True(Dialogs.WaitUntil(Function() Form.mnuAway.Checked AndAlso Not Dialogs.WaitUntil(Function() Not Form.mnuAway.Checked, 2500)))
+    End Sub
+
+    <Fact>
+    Public Sub ExitSavesTheSchedulesAndRulesThatTheNextStartLoads()
+        Form.Schedules.Add(New ScheduleItem("9:00am", "5:00pm", "Office"))
+        Form.TransferRules.Add(New TransferRule("555*", "2002", Form.Schedules(0)))
+        Form.ExitToolStripMenuItem.PerformClick()
+        Using restarted As New MainForm
+            restarted.LoadData()
+            Assert.Equal("Office", restarted.Schedules.Single.Name)
+            Assert.Equal({"555*", "2002", "Office"}, {restarted.TransferRules.Single.CallFrom, restarted.TransferRules.Single.CallTo, restarted.TransferRules.Single.Schedule.Name})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ErrorsShowABalloonAndDebugLogWritesAndMailsTheException()
+        Phone.Dial("911")
+        Assert.Equal("Would have dialed 911", Licensed.Balloon(0))
+        Ring()
+        Phone.Transfer("front desk")
+        Assert.Equal({"NBX OCP Error", "front desk" & vbCrLf & "Code: NBXPHONE_ERROR_CANNOTTRANSFER"}, Licensed.Balloon)
+
+        Dim server As New TcpListener(IPAddress.Parse("127.0.0.3"), 25)
+        server.Start()
+        Dim mail As String = Nothing
+        Dim listener As New Threading.Thread(Sub() mail = Smtp(server.AcceptTcpClient())) With {.IsBackground = True}
+        listener.Start()
+        MySettings.Default("errorMailServer") = "127.0.0.3"
+        app.Member("oApp") = Nothing
+        Using dialogs As New Dialogs
+            Form.EditContactToolStripMenuItem.PerformClick()
+            Assert.Equal({"Communication with outlook failed. Please check outlook"}, dialogs.Seen.Select(Function(s) s.Substring(s.IndexOf(": ") + 2)))
+        End Using
+        Assert.True(listener.Join(5000))
+        server.Stop()
+        Assert.Contains(" : Could not do ContactPopup", IO.File.ReadAllText("debuglog.txt"))
+        Assert.Contains("Subject: OCP ERROR - ", mail)
+        Assert.Contains("Target Site: ContactPopup", mail)
+    End Sub
+
+    ''' <summary>Takes one mail as an SMTP server would and returns what was sent.</summary>
+    Private Shared Function Smtp(ByVal client As TcpClient) As String
+        Using client
+            Dim reader As New IO.StreamReader(client.GetStream)
+            Dim writer As New IO.StreamWriter(client.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
+            Dim received As New Text.StringBuilder
+            writer.WriteLine("220 localhost")
+            Do
+                Dim line As String = reader.ReadLine()
+                If line Is Nothing Then Exit Do
+                received.AppendLine(line)
+                If line.StartsWith("DATA") Then
+                    writer.WriteLine("354 go on")
+                    Do
+                        line = reader.ReadLine()
+                        received.AppendLine(line)
+                    Loop Until line = "."
+                    writer.WriteLine("250 queued")
+                ElseIf line.StartsWith("QUIT") Then
+                    writer.WriteLine("221 bye")
+                    Exit Do
+                Else
+                    writer.WriteLine("250 ok")
+                End If
+            Loop
+            Return received.ToString
+        End Using
+    End Function
+End Class

@@ -14,7 +14,7 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub KeysAreRefusedAndDaysLeftCountsOnTheClock()
-        Assert.False(Licensing.IsKeyValid("NOT-A-KEY", ProductCodes.OCP))
+        Assert.False(Licensing.IsKeyValid("NOT-A-KEY", 1))
         Assert.Equal(-1, New RegistrationKey(Long.MaxValue, 1, 0, VTYPEENUM.VTYPEHARDWARE, 0).DaysLeft)
         Assert.Equal(10, KeyExpiring(Today.AddDays(10)).DaysLeft)
         Assert.Equal(0, KeyExpiring(Today.AddDays(-3)).DaysLeft)

@@ -154,8 +154,10 @@ Public Class PopupAndTrayTests
         Assert.True(Dialogs.WaitUntil(Function() Not Form.mnuAway.Checked))
         Form.mnuAway.PerformClick()
         Assert.True(Form.mnuAway.Checked)
+        Dialogs.WaitUntil(Function() False, 2500)
         Process.Start("xdotool", "mousemove_relative 5 5").WaitForExit()
-        Assert.True(Dialogs.WaitUntil(Function() Form.mnuAway.Checked AndAlso Not Dialogs.WaitUntil(Function() Not Form.mnuAway.Checked, 2500)))
+        Dialogs.WaitUntil(Function() False, 2500)
+        Assert.True(Form.mnuAway.Checked)
     End Sub
 
     <Fact>

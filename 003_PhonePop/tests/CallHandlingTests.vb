@@ -6,11 +6,6 @@ Public Class CallHandlingTests
     Implements IDisposable
 
     Private ReadOnly app As New Licensed
-    Private ReadOnly Property Form As MainForm
-        Get
-            Return app.Form
-        End Get
-    End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
         app.Dispose()
@@ -21,41 +16,29 @@ Public Class CallHandlingTests
         contact.Save()
     End Sub
 
-    Private Function Ring(ByVal number As String, Optional ByVal name As String = "LEE PAT", Optional ByVal redirectedFrom As String = "") As TCall
-        Dim theCall As TCall = app.Line.OfferCall(number, name, redirectedFrom)
-        app.Settle()
-        Return theCall
-    End Function
-
-    Private ReadOnly Property IdleState As MainForm.ICONSTATE
-        Get
-            Return CType(app.Member("idleState"), MainForm.ICONSTATE)
-        End Get
-    End Property
-
     <Fact>
     Public Sub AnIncomingCallLooksUpTheContactAndRingsThePopup()
         SaveContact("(555) 123-4567")
-        Dim theCall As TCall = Ring("5551234567")
+        Dim theCall As TCall = app.Ring("5551234567")
         Assert.Equal("Acme" & vbCrLf & "Pat Lee" & vbCrLf & "(555) 123-4567", app.Popup.ContentText)
         Assert.Equal({"Incoming Call", "15000", "True"}, {app.Popup.TitleText, app.Popup.ShowDelay.ToString, app.Popup.CustomButton.ToString})
         Assert.NotNull(Licensed.PopupWindow)
-        Assert.True(Form.TransferToolStripMenuItem.Available)
-        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_BLUE, IdleState)
-        Assert.True(Dialogs.WaitUntil(Function() Form.NotifyIcon1.Icon Is app.Member("iconRed")))
+        Assert.True(app.Form.TransferToolStripMenuItem.Available)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_BLUE, app.IdleState)
+        Assert.True(Dialogs.WaitUntil(Function() app.Form.NotifyIcon1.Icon Is app.Member("iconRed")))
         theCall.HangUpFarEnd()
         app.Settle()
-        Assert.Same(app.Member("iconBlue"), Form.NotifyIcon1.Icon)
+        Assert.Same(app.Member("iconBlue"), app.Form.NotifyIcon1.Icon)
     End Sub
 
     <Fact>
     Public Sub TheContactIsFoundByRawDigitsAndAnUnknownCallerShowsTheAlphaTag()
         SaveContact("5559876543")
-        Ring("5559876543")
+        app.Ring("5559876543")
         Assert.Equal("Acme" & vbCrLf & "Pat Lee" & vbCrLf & "(555) 987-6543", app.Popup.ContentText)
-        Ring("5550001111", "CITY OF BOSTON", "2002")
+        app.Ring("5550001111", "CITY OF BOSTON", "2002")
         Assert.Equal("CITY OF BOSTON" & vbCrLf & vbCrLf & "(555) 000-1111", app.Popup.ContentText)
-        Assert.False(Form.TransferToolStripMenuItem.Available)
+        Assert.False(app.Form.TransferToolStripMenuItem.Available)
         Assert.False(app.Popup.CustomButton)
     End Sub
 
@@ -79,21 +62,21 @@ Public Class CallHandlingTests
             {"later today", New ScheduleItem(Clock(1), Clock(2), "Later")},
             {"overnight, now in it", New ScheduleItem(Clock(61), Clock(60), "Night")},
             {"overnight, now outside", New ScheduleItem(Clock(2), Clock(-2), "Night")}}
-        Form.mnuAway.Checked = True
-        Form.TransferRules.Add(New TransferRule(pattern, "2002", If(windows.ContainsKey(schedule), windows(schedule), Form.GetScheduleFromName(schedule))))
-        Dim theCall As TCall = Ring(caller)
+        app.Form.mnuAway.Checked = True
+        app.Form.TransferRules.Add(New TransferRule(pattern, "2002", If(windows.ContainsKey(schedule), windows(schedule), app.Form.GetScheduleFromName(schedule))))
+        Dim theCall As TCall = app.Ring(caller)
         Assert.Equal(If(transfers, "2002", Nothing), theCall.TransferredTo)
         Assert.Equal(transfers, app.Popup Is Nothing)
     End Sub
 
     <Fact>
     Public Sub RulesAreSkippedWhenDisabledOrOnACall()
-        Form.TransferRules.Add(New TransferRule("555*", "2002", ScheduleItem.DefaultScheduleAlways))
+        app.Form.TransferRules.Add(New TransferRule("555*", "2002", ScheduleItem.DefaultScheduleAlways))
         MySettings.Default.disableTransferRules = True
-        Assert.Null(Ring("5551234").TransferredTo)
+        Assert.Null(app.Ring("5551234").TransferredTo)
         MySettings.Default.disableTransferRules = False
         CType(app.Member("thePhone"), SollaRio.NbxPhone).Dial("1002")
         app.Settle()
-        Assert.Null(Ring("5551234").TransferredTo)
+        Assert.Null(app.Ring("5551234").TransferredTo)
     End Sub
 End Class

@@ -69,6 +69,19 @@ Public Class Licensed
         Application.DoEvents()
     End Sub
 
+    ''' <summary>The far end calls this line; returns once the form has handled it.</summary>
+    Public Function Ring(Optional ByVal number As String = "5551234567", Optional ByVal name As String = "LEE PAT", Optional ByVal redirectedFrom As String = "") As TCall
+        Dim theCall As TCall = Line.OfferCall(number, name, redirectedFrom)
+        Settle()
+        Return theCall
+    End Function
+
+    Public ReadOnly Property IdleState As MainForm.ICONSTATE
+        Get
+            Return CType(Member("idleState"), MainForm.ICONSTATE)
+        End Get
+    End Property
+
     Public ReadOnly Property Popup As SollaRio.PopupNotifier
         Get
             Return CType(Member("pop"), SollaRio.PopupNotifier)

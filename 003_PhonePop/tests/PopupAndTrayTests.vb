@@ -8,31 +8,14 @@ Public Class PopupAndTrayTests
     Implements IDisposable
 
     Private ReadOnly app As New Licensed
-    Private ReadOnly Property Form As MainForm
-        Get
-            Return app.Form
-        End Get
-    End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
         app.Dispose()
     End Sub
 
-    Private Function Ring(Optional ByVal number As String = "5551234567") As TCall
-        Dim theCall As TCall = app.Line.OfferCall(number, "LEE PAT")
-        app.Settle()
-        Return theCall
-    End Function
-
     Private ReadOnly Property Phone As SollaRio.NbxPhone
         Get
             Return CType(app.Member("thePhone"), SollaRio.NbxPhone)
-        End Get
-    End Property
-
-    Private ReadOnly Property IdleState As MainForm.ICONSTATE
-        Get
-            Return CType(app.Member("idleState"), MainForm.ICONSTATE)
         End Get
     End Property
 
@@ -51,10 +34,10 @@ Public Class PopupAndTrayTests
         MySettings.Default.popupLevel = 2
         Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .BusinessTelephoneNumber = "(555) 123-4567"}
         contact.Save()
-        Ring()
+        app.Ring()
         ClickTheCallText()
         Assert.True(Phone.OnCall)
-        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, app.IdleState)
         Assert.Equal("Phone call from Pat Lee,5551234567", Licensed.Saved(Of Outlook.JournalItem).Single.Subject)
         Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Text = "ContactItem")
     End Sub
@@ -63,7 +46,7 @@ Public Class PopupAndTrayTests
     Public Sub ClickingTheCallTextDuringACallAsksBeforeDroppingIt()
         Phone.Dial("1002")
         app.Settle()
-        Ring()
+        app.Ring()
         Using dialogs As New Dialogs(result:=DialogResult.Yes)
             ClickTheCallText()
             Assert.Equal({"Please verify: End current phone call?"}, dialogs.Seen)
@@ -73,45 +56,45 @@ Public Class PopupAndTrayTests
 
     <Fact>
     Public Sub TheImageButtonsSendTheCallToVoicemailOrTheFavouriteAndCloseHides()
-        Form.txtFavTransfer.Text = "3003"
-        Dim first As TCall = Ring()
+        app.Form.txtFavTransfer.Text = "3003"
+        Dim first As TCall = app.Ring()
         Licensed.Click(Header(Of PictureBox)()(0))
         Assert.Equal("*691001#", first.TransferredTo)
-        Dim second As TCall = Ring()
+        Dim second As TCall = app.Ring()
         Licensed.Click(Header(Of PictureBox)()(1))
         Assert.Equal("3003", second.TransferredTo)
         Assert.Equal("3003", MySettings.Default.favTransfer)
-        Ring()
+        app.Ring()
         Licensed.Click(Header(Of Label)().First(Function(l) l.Text = "x"))
         Assert.Null(Licensed.PopupWindow)
-        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
-        Assert.Same(app.Member("iconGreen"), Form.NotifyIcon1.Icon)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, app.IdleState)
+        Assert.Same(app.Member("iconGreen"), app.Form.NotifyIcon1.Icon)
     End Sub
 
     <Fact>
     Public Sub TheOptionsMenuTransfersToTypedExtensionsAndTheRecentOnes()
-        Dim first As TCall = Ring()
-        Form.ToolStripTextBox1.Text = "2002"
+        Dim first As TCall = app.Ring()
+        app.Form.ToolStripTextBox1.Text = "2002"
         app.Handle("ToolStripTextBox1_LostFocus")
         Assert.Equal("2002", first.TransferredTo)
-        Assert.Equal({"2002", "Empty"}, {Form.menuSpeedDial1.Text, Form.menuSpeedDial2.Text})
-        Dim second As TCall = Ring()
+        Assert.Equal({"2002", "Empty"}, {app.Form.menuSpeedDial1.Text, app.Form.menuSpeedDial2.Text})
+        Dim second As TCall = app.Ring()
         app.Handle("menuSpeedDial1_Click")
         Assert.Equal("2002", second.TransferredTo)
-        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, app.IdleState)
     End Sub
 
     <Fact>
     Public Sub EditContactPrefillsANewContactAndRemindMeLaterSavesAnAppointment()
-        Ring("5550001111")
-        Form.EditContactToolStripMenuItem.PerformClick()
+        app.Ring("5550001111")
+        app.Form.EditContactToolStripMenuItem.PerformClick()
         Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Text = "ContactItem" AndAlso f.Controls(0).Text.Contains("BusinessTelephoneNumber: 5550001111"))
         Assert.Equal("Phone call from 5550001111", Licensed.Saved(Of Outlook.JournalItem).Single.Subject)
 
         Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .BusinessTelephoneNumber = "(555) 123-4567", .HomeTelephoneNumber = "(555) 222-3333"}
         contact.Save()
-        Ring()
-        Form.MinutesToolStripMenuItem1.PerformClick()
+        app.Ring()
+        app.Form.MinutesToolStripMenuItem1.PerformClick()
         Dim reminder As Outlook.AppointmentItem = Licensed.Saved(Of Outlook.AppointmentItem).Single
         Assert.Equal("Call reminder - (555) 123-4567", reminder.Subject)
         Assert.Equal("Pat Lee" & vbCrLf & "Business: (555) 123-4567" & vbCrLf & "Home: (555) 222-3333", reminder.Body)
@@ -121,18 +104,18 @@ Public Class PopupAndTrayTests
 
     <Fact>
     Public Sub TheTrayHangsUpShowsTheMissedCallAndCallsBack()
-        Ring().HangUpFarEnd()
+        app.Ring().HangUpFarEnd()
         app.Settle()
-        app.Handle("NotifyIcon1_MouseMove", Form, New MouseEventArgs(MouseButtons.None, 0, 0, 0, 0))
+        app.Handle("NotifyIcon1_MouseMove", app.Form, New MouseEventArgs(MouseButtons.None, 0, 0, 0, 0))
         Assert.Equal({"Missed phone call", "Last missed call from 5551234567"}, Licensed.Balloon)
-        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, IdleState)
+        Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, app.IdleState)
         Using dialogs As New Dialogs(result:=DialogResult.Yes)
             app.Handle("NotifyIcon1_BalloonTipClicked")
             Assert.Equal({"Call back?: Call 5551234567"}, dialogs.Seen)
         End Using
         app.Settle()
         Assert.True(Phone.OnCall)
-        Form.HangUpToolStripMenuItem.PerformClick()
+        app.Form.HangUpToolStripMenuItem.PerformClick()
         Assert.False(Phone.OnCall)
         app.Settle()
         Assert.Equal(CALL_STATE.Disconnected, app.Line.Calls.Last.CallState)
@@ -140,31 +123,31 @@ Public Class PopupAndTrayTests
 
     <Fact>
     Public Sub DoubleClickingTheTrayIconShowsTheWindow()
-        Assert.False(Form.Visible)
-        app.Handle("NotifyIcon1_MouseDoubleClick", Form, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
-        Assert.True(Form.Visible AndAlso Form.ShowInTaskbar)
-        Assert.Equal(FormWindowState.Normal, Form.WindowState)
+        Assert.False(app.Form.Visible)
+        app.Handle("NotifyIcon1_MouseDoubleClick", app.Form, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
+        Assert.True(app.Form.Visible AndAlso app.Form.ShowInTaskbar)
+        Assert.Equal(FormWindowState.Normal, app.Form.WindowState)
     End Sub
 
     <Fact>
     Public Sub AwayIsSetByHandOrByIdleTimeAndClearedByInputUnlessSetByHand()
         app.Member("userIdleTimer") = New SollaRio.WinAPI.IdleTime(1)
-        Assert.True(Dialogs.WaitUntil(Function() Form.mnuAway.Checked))
+        Assert.True(Dialogs.WaitUntil(Function() app.Form.mnuAway.Checked))
         Process.Start("xdotool", "mousemove_relative 5 5").WaitForExit()
-        Assert.True(Dialogs.WaitUntil(Function() Not Form.mnuAway.Checked))
-        Form.mnuAway.PerformClick()
-        Assert.True(Form.mnuAway.Checked)
+        Assert.True(Dialogs.WaitUntil(Function() Not app.Form.mnuAway.Checked))
+        app.Form.mnuAway.PerformClick()
+        Assert.True(app.Form.mnuAway.Checked)
         Dialogs.WaitUntil(Function() False, 2500)
         Process.Start("xdotool", "mousemove_relative 5 5").WaitForExit()
         Dialogs.WaitUntil(Function() False, 2500)
-        Assert.True(Form.mnuAway.Checked)
+        Assert.True(app.Form.mnuAway.Checked)
     End Sub
 
     <Fact>
     Public Sub ExitSavesTheSchedulesAndRulesThatTheNextStartLoads()
-        Form.Schedules.Add(New ScheduleItem("9:00am", "5:00pm", "Office"))
-        Form.TransferRules.Add(New TransferRule("555*", "2002", Form.Schedules(0)))
-        Form.ExitToolStripMenuItem.PerformClick()
+        app.Form.Schedules.Add(New ScheduleItem("9:00am", "5:00pm", "Office"))
+        app.Form.TransferRules.Add(New TransferRule("555*", "2002", app.Form.Schedules(0)))
+        app.Form.ExitToolStripMenuItem.PerformClick()
         Using restarted As New MainForm
             restarted.LoadData()
             Assert.Equal("Office", restarted.Schedules.Single.Name)
@@ -176,7 +159,7 @@ Public Class PopupAndTrayTests
     Public Sub ErrorsShowABalloonAndDebugLogWritesAndMailsTheException()
         Phone.Dial("911")
         Assert.Equal("Would have dialed 911", Licensed.Balloon(0))
-        Ring()
+        app.Ring()
         Phone.Transfer("front desk")
         Assert.Equal({"NBX OCP Error", "front desk" & vbCrLf & "Code: NBXPHONE_ERROR_CANNOTTRANSFER"}, Licensed.Balloon)
 
@@ -188,7 +171,7 @@ Public Class PopupAndTrayTests
         MySettings.Default("errorMailServer") = "127.0.0.3"
         app.Member("oApp") = Nothing
         Using dialogs As New Dialogs
-            Form.EditContactToolStripMenuItem.PerformClick()
+            app.Form.EditContactToolStripMenuItem.PerformClick()
             Assert.Equal({"Communication with outlook failed. Please check outlook"}, dialogs.Seen.Select(Function(s) s.Substring(s.IndexOf(": ") + 2)))
         End Using
         Assert.True(listener.Join(5000))

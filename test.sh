@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 dotnet build PhonePop.slnx -nologo -v quiet
 # The print preview needs a printer: CUPS with its PDF printer.
 pgrep -x cupsd >/dev/null || cupsd
-until lpstat -r >/dev/null 2>&1; do sleep 0.2; done
+for i in $(seq 100); do lpstat -r >/dev/null 2>&1 && break; sleep 0.2; done
 lpstat -d 2>/dev/null | grep -q PDF || { lpadmin -p PDF -v cups-pdf:/ -E -m lsb/usr/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null; lpadmin -d PDF; }
 xunit="$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 export PATH="$PWD/stubs/bin:$PATH"

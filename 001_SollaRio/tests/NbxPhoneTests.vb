@@ -136,13 +136,16 @@ Public Class NbxPhoneTests
         Assert.Equal(NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_WOULDDISCONNECTCURRENTCALL, phone.Answer())
         Assert.Equal(NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_OK, phone.Answer(True))
         Settle()
+        Assert.Equal(CALL_STATE.Disconnected, Line.Calls(0).CallState)
         Assert.Equal("5559999", phone.CallerID)
+        Assert.Equal(2, answered)
+        Assert.False(phone.Ringing)
 
         Assert.Equal(NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_OK, phone.HangUp())
         Settle()
         Assert.Equal(CALL_STATE.Disconnected, Line.Calls(1).CallState)
         Assert.False(phone.OnCall)
-        Assert.True(disconnects.First)
+        Assert.Equal({True}, disconnects)
 
         Line.OfferCall("5550000", "Gives up")
         Settle()

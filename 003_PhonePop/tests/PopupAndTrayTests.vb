@@ -52,6 +52,9 @@ Public Class PopupAndTrayTests
             Assert.Equal({"Please verify: End current phone call?"}, dialogs.Seen)
         End Using
         Assert.Equal("5551234567", Phone.CallerID)
+        Assert.False(Phone.Ringing)
+        Assert.False(app.Member("RingAnimate").Enabled)
+        Assert.True(app.Form.HangUpToolStripMenuItem.Available)
     End Sub
 
     <Fact>

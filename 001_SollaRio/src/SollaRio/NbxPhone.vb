@@ -241,9 +241,10 @@ Public Class NbxPhone
                     Return NBXPHONE_ERROR.NBXPHONE_ERROR_WOULDDISCONNECTCURRENTCALL
                 Else
                     'Passed a yes to disconnecting the current call
+                    Me.phonecall.Disconnect(DISCONNECT_CODE.Normal)
                     Me.phonecall.Dispose()
-                    Me.phonecall = Me.newincomingcall
-                    Me.phonecall.Answer()
+                    Me.phonecall = Nothing
+                    Me.newincomingcall.Answer()
                     Return (RetVal)
                 End If
             End If
@@ -463,8 +464,8 @@ Public Class NbxPhone
 
             Select Case eventcall.CallState
 
-                ' A ringing call reaching Connected becomes the active call. This is how Answer,
-                ' when there is no current call, ends up with the call in phonecall.
+                ' A ringing call reaching Connected becomes the active call. This is how Answer ends up
+                ' with the call in phonecall.
                 Case CALL_STATE.Connected
                     'Hey!  It is answered!!!
                     Me.phonecall = eventcall

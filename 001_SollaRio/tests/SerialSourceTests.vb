@@ -27,6 +27,7 @@ Public Class SerialSourceTests
         nbx = fixture.Switch
         nbx.Firmware = "R6.0.13"
         nbx.AdminPassword = "password"
+        nbx.DaylightSaving = True
         nbx.AccountCodes.Clear()
         nbx.Users.Clear()
         nbx.Calls.Clear()
@@ -62,7 +63,8 @@ Public Class SerialSourceTests
     <Fact>
     Public Sub SettingTheTimeChangesTheSwitchClock()
         Connect().Time = New Date(2024, 7, 15, 15, 30, 0)
-        Assert.Equal({2024, 15, 15, 30}, {nbx.Clock.Year, nbx.Clock.Day, nbx.Clock.Hour, nbx.Clock.Minute})
+        Assert.Equal({2024, 7, 15, 15, 30}, {nbx.Clock.Year, nbx.Clock.Month, nbx.Clock.Day, nbx.Clock.Hour, nbx.Clock.Minute})
+        Assert.True(nbx.DaylightSaving)
         Assert.Equal(New Date, New SerialSource("127.0.0.2").Time)
     End Sub
 

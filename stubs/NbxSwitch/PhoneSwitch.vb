@@ -41,6 +41,7 @@ Namespace NbxSwitch
         Public Property Serial As String = "123456789"
         Public Property AdminPassword As String = "password"
         Public Property BillingPassword As String = "billing"
+        Public Property DaylightSaving As Boolean = True
         Public ReadOnly AccountCodes As New List(Of AccountCode)
         Public ReadOnly SpeedDials(99) As SpeedDial
         Public ReadOnly Users As New List(Of User)
@@ -174,17 +175,18 @@ Namespace NbxSwitch
 
         Private Function ClockForm() As String
             Return "<html><body><form action=status_v625.wfm method=get>" & vbCrLf &
+                   "<select name=DST><option selected>DST=" & If(DaylightSaving, "Yes", "No") & "</option></select>" & vbCrLf &
                    "<select name=TZ><option selected value=""-08:00"">(GMT  -08:00 PST) Pacific</option></select>" & vbCrLf &
-                   "<select name=DST><option selected value=Y>Yes</option><option value=N>No</option></select>" & vbCrLf &
                    "<input type=submit name=action value=SET></form></body></html>"
         End Function
 
-        ''' <summary>Sets the date and time from the form's fields; a field left out keeps its value.</summary>
+        ''' <summary>Sets the date and time from the form's fields, a field left out keeping its value, and DST on only when sent.</summary>
         Private Sub SetClock(ByVal query As Specialized.NameValueCollection)
             Dim time As Date = Clock
             Dim field As Func(Of String, Integer, Integer) = Function(name, current) If(query(name) Is Nothing, current, CInt(query(name)))
             Dim hour As Integer = field("hour", time.Hour) Mod 12 + If(query("ampm") = "Disabled", 12, 0)
             Clock = New Date(field("year", time.Year), field("month", time.Month), field("day", time.Day), hour, field("minute", time.Minute), 0)
+            DaylightSaving = query("DST") = "Enabled"
         End Sub
 
         Private Sub SetSpeedDial(ByVal slot As Integer, ByVal query As Specialized.NameValueCollection)

@@ -307,7 +307,7 @@ Public Class SerialSource
                 position = page.IndexOf("<option selected") + 21
                 If page.Substring(position, 1) = "Y" Then dstFlag = "&DST=Enabled" Else dstFlag = String.Empty
 
-                urlParts = {"http://", _Address, "/status_v625.wfm?cmd=set&TIMEMODE=", value.Month, _
+                urlParts = {"http://", _Address, "/status_v625.wfm?cmd=set&month=", value.Month, _
                        "&day=", value.Day, "&year=", value.Year, "&hour=", value.Hour Mod 12, "&minute=", value.Minute, _
                        "&ampm=", ampm, "&TZ=", timeZone, dstFlag, "&action=SET"}
 

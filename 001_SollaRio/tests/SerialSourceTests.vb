@@ -126,10 +126,23 @@ Public Class SerialSourceTests
     End Sub
 
     <Fact>
-    Public Sub CallDataNeedsTheBillingPasswordAndReportsNoData()
+    Public Sub CallDataIsReadAndArchivedAndNeedsTheBillingPassword()
         Assert.Equal(SerialSource.NBXError.NBXERROR_NOCALLDATA, Connect().GetCallData(Today.AddDays(-1)))
         Assert.Equal(SerialSource.NBXError.NBXERROR_NEEDMOREINFO, New SerialSource("127.0.0.2").GetCallData(Today))
         Assert.Equal(SerialSource.NBXError.NBXERROR_WOULDINITIALIZE, Connect().GetCallArchive(True))
+
+        nbx.Calls.Add(New CallRecord With {.Start = Today, .Type = 1, .Extension = "1002", .Name = "Sam Ray", .AccountCode = "", .Destination = "1002", .Seconds = 12, .Party = "5559876"})
+        nbx.Calls.Add(New CallRecord With {.Start = Today.AddDays(-3).AddHours(16).AddMinutes(5), .Type = 2, .Extension = "1001", .Name = "Pat Lee", .AccountCode = "4004", .Destination = "95551234", .Seconds = 65, .Party = "5551234"})
+        Dim source As SerialSource = Connect()
+        Assert.Equal(SerialSource.NBXError.NBXERROR_OK, source.GetCallData(Today.AddDays(-5)))
+        Assert.Equal({Today.AddDays(-3).ToString("yyyy-MM-dd") & " 16:05 2 1001 Pat Lee 4004 95551234 65 5551234", Today.ToString("yyyy-MM-dd") & " 00:00 1 1002 Sam Ray  1002 12 5559876"},
+                     DirectCast(source.CallData, SerialSource.CallDataType()).Select(Function(c) String.Join(" ", c.startTime.ToString("yyyy-MM-dd HH:mm"), CInt(c.theType), c.OriginatingExtension, c.OriginatingName, c.authCode, c.DestinationExtension, c.secondDuration, c.PartyCalled)))
+
+        Assert.Equal(SerialSource.NBXError.NBXERROR_OK, Connect().GetCallArchive())
+        Assert.Equal(2, Connect().CallData.Length)
+        nbx.Calls.Add(New CallRecord With {.Start = Today.AddMinutes(1), .Type = 1, .Extension = "1003", .Name = "Lou Kim", .AccountCode = "", .Destination = "1001", .Seconds = 5, .Party = "5550100"})
+        Assert.Equal(SerialSource.NBXError.NBXERROR_OK, Connect().GetCallArchive())
+        Assert.Equal({"Pat Lee", "Sam Ray", "Lou Kim"}, DirectCast(Connect().CallData, SerialSource.CallDataType()).Select(Function(c) c.OriginatingName))
     End Sub
 
     <Fact>

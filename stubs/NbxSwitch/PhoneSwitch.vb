@@ -217,27 +217,20 @@ Namespace NbxSwitch
             Return page.Append("document.Info.END" & vbCrLf & "</script></body></html>").ToString
         End Function
 
-        ''' <summary>The account code report: a row for each call since the date, then the comments.</summary>
+        ''' <summary>The account code report: the heading, a row for each call since the date, then the end of the calls.</summary>
         Private Function CallReport(ByVal since As Date) As String
             Dim made As List(Of CallRecord) = Calls.Where(Function(c) c.Start >= since).ToList
             If made.Count = 0 Then Return "<html><body>No calls in this period.</body></html>"
-            Dim page As New StringBuilder("<tr bgColor=#006A7F height=30>" & vbCrLf & "<td>Date</td><td>Extension</td>" & vbCrLf & "<td>Time</td><td>Duration</td>" & vbCrLf & "</tr>" & vbCrLf)
+            Dim page As New StringBuilder("<tr bgColor=#006A7F height=30>" & vbCrLf & "<td>Date</td><td>Extension</td>" & vbCrLf & "<td>Time</td><td>Duration</td>" & vbCrLf & "</tr>")
             Dim english As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
             For row As Integer = 0 To made.Count - 1
                 With made(row)
                     page.Append(If(row Mod 2 = 0, "<tr bgColor=#C1E1E7>", "<tr bgColor=#C1E0E7>"))
                     page.Append(String.Join(",", { .Start.ToString("dddd MMMM dd, yyyy", english), CStr(row + 1), "1", "1", CStr(.Type), .Extension, .Name,
-                                                   .AccountCode, "0", "0", .Destination, "0.00", "0.00", .Start.ToString("h:mm tt", english), CStr(.Seconds), .Party}) & vbCrLf)
+                                                   "0", .AccountCode, "0", .Destination, "0.00", "0.00", .Start.ToString("h:mm tt", english), CStr(.Seconds), .Party}) & vbCrLf)
                 End With
             Next
-            page.Append("{" & New String("#"c, 40) & "}" & vbCrLf)
-            For row As Integer = 0 To made.Count - 1
-                With made(row)
-                    page.Append(String.Format("<input name='{0}' size=80 maxLength=80 value=""<td width=20%>{1}</td><td width=9% align=right>{2}</td><td width=10% align=right>{3}</td><td width=35% align=right>{4}</td>""></tr>",
-                                              row + 1, .Start.ToString("dddd MMMM dd, yyyy", english), .Start.ToString("h:mm tt", english), .Type, .Party) & vbCrLf)
-                End With
-            Next
-            Return page.ToString
+            Return page.Append("{" & New String("#"c, 40) & "}" & vbCrLf).ToString
         End Function
 
 #End Region

@@ -699,10 +699,7 @@ Public Class SerialSource
             page = Regex.Replace(page, "<input name='.+\s*.+\s*.+\s*</tr>", String.Empty, RegexOptions.Singleline)
             page = Regex.Replace(page, "<tr bgColor=#006A7F height=30>\s*.+\s*.+\s*.+\s*</tr>", String.Empty, RegexOptions.Singleline)
             page = Regex.Replace(page, "\{.+\}(\s*)", String.Empty, RegexOptions.Singleline)
-            separators = {vbCrLf}
-
-
-            lines = page.Split(separators)
+            lines = page.Split({vbCrLf}, StringSplitOptions.None)
 
 
             If lines.GetLength(0) < 2 Then
@@ -733,7 +730,7 @@ Public Class SerialSource
                     rowIndex = count
                     fields(0) = fields(0).Replace("<tr bgColor=#C1E1E7>", String.Empty)
 
-                    stamp = fields(0) + " " + fields(14)
+                    stamp = fields(0) + "," + fields(1) + " " + fields(14)
 
                     With _CallDataArray(rowIndex)
                         .theType = Val(fields(5))

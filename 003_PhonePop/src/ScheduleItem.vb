@@ -26,12 +26,13 @@ Public Class ScheduleItem
     Public Function IsActive(ByVal isAway As Boolean) As Boolean
         ' An "Away" schedule is active whenever isAway is set, whatever its times.
         If m_name = "Away" And isAway = True Then Return True
-        Dim currentTime As Date
-        ' Going through the short time string drops the seconds and puts the time on today's date.
-        currentTime = Date.Parse(Now.ToShortTimeString())
+        Dim currentTime As TimeSpan
+        ' Only times of day are compared, whatever day the start and stop were parsed on; going
+        ' through the short time string drops the seconds.
+        currentTime = Date.Parse(Now.ToShortTimeString()).TimeOfDay
         ' Example: 10:00pm to 6:00am is active at 11:00pm and at 5:00am, and inactive at noon.
-        If m_begin > m_end Then 'start date later in day than stop time ie: so start day then present isn't same day as it started
-            If (Date.Compare(currentTime, m_begin) < 0 And Date.Compare(currentTime, m_end) > 0) = True Then 'if before start time and after end time
+        If m_begin.TimeOfDay > m_end.TimeOfDay Then 'start date later in day than stop time ie: so start day then present isn't same day as it started
+            If (TimeSpan.Compare(currentTime, m_begin.TimeOfDay) < 0 And TimeSpan.Compare(currentTime, m_end.TimeOfDay) > 0) = True Then 'if before start time and after end time
                 Return False
             Else
                 Return True
@@ -39,7 +40,7 @@ Public Class ScheduleItem
 
         Else
             ' Both ends are inclusive: 9:00am to 5:00pm is active at 9:00am and at 5:00pm.
-            If (Date.Compare(currentTime, m_begin) < 0 Or Date.Compare(currentTime, m_end) > 0) = True Then 'if before start time or after end time
+            If (TimeSpan.Compare(currentTime, m_begin.TimeOfDay) < 0 Or TimeSpan.Compare(currentTime, m_end.TimeOfDay) > 0) = True Then 'if before start time or after end time
                 Return False
             Else
                 Return True

@@ -42,8 +42,13 @@ Public Class CallHandlingTests
         Assert.False(app.Popup.CustomButton)
     End Sub
 
+    ''' <summary>The time of day on yesterday's date, as in a schedule made or saved on an earlier day.</summary>
+    Private Shared Function Yesterday(ByVal time As String) As String
+        Return Today.AddDays(-1).ToShortDateString & " " & time
+    End Function
+
     Private Shared Function Clock(ByVal minutes As Integer) As String
-        Return Now.AddMinutes(minutes).ToShortTimeString
+        Return Yesterday(Now.AddMinutes(minutes).ToShortTimeString)
     End Function
 
     <Theory>
@@ -58,6 +63,7 @@ Public Class CallHandlingTests
     <InlineData("5551234", "5551234", "overnight, now outside", False)>
     Public Sub TheFirstMatchingRuleWithAnActiveScheduleTransfersTheCall(ByVal pattern As String, ByVal caller As String, ByVal schedule As String, ByVal transfers As Boolean)
         Dim windows As New Dictionary(Of String, ScheduleItem) From {
+            {"Always", New ScheduleItem(Yesterday("12:00am"), Yesterday("11:59pm"), "Always")},
             {"now", New ScheduleItem(Clock(-2), Clock(2), "Now")},
             {"later today", New ScheduleItem(Clock(1), Clock(2), "Later")},
             {"overnight, now in it", New ScheduleItem(Clock(61), Clock(60), "Night")},

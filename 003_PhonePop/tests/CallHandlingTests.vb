@@ -12,7 +12,7 @@ Public Class CallHandlingTests
     End Sub
 
     Private Sub SaveContact(ByVal number As String)
-        Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .CompanyName = "Acme", .BusinessTelephoneNumber = number, .MobileTelephoneNumber = "(555) 999-0000"}
+        Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .CompanyName = "Ortiz & Reyes", .BusinessTelephoneNumber = number, .MobileTelephoneNumber = "(555) 999-0000"}
         contact.Save()
     End Sub
 
@@ -20,7 +20,8 @@ Public Class CallHandlingTests
     Public Sub AnIncomingCallLooksUpTheContactAndRingsThePopup()
         SaveContact("(555) 123-4567")
         Dim theCall As TCall = app.Ring("5551234567")
-        Assert.Equal("Acme" & vbCrLf & "Pat Lee" & vbCrLf & "(555) 123-4567", app.Popup.ContentText)
+        Dim link As LinkLabel = Licensed.PopupWindow.Controls.Cast(Of Control).SelectMany(Function(c) c.Controls.OfType(Of LinkLabel)()).Single
+        Assert.Equal({"Ortiz & Reyes" & vbCrLf & "Pat Lee" & vbCrLf & "(555) 123-4567", "False"}, {link.Text, link.UseMnemonic.ToString})
         Assert.Equal({"Incoming Call", "15000", "True"}, {app.Popup.TitleText, app.Popup.ShowDelay.ToString, app.Popup.CustomButton.ToString})
         Assert.NotNull(Licensed.PopupWindow)
         Assert.True(app.Form.TransferToolStripMenuItem.Available)
@@ -35,7 +36,7 @@ Public Class CallHandlingTests
     Public Sub TheContactIsFoundByRawDigitsAndAnUnknownCallerShowsTheAlphaTag()
         SaveContact("5559876543")
         app.Ring("5559876543")
-        Assert.Equal("Acme" & vbCrLf & "Pat Lee" & vbCrLf & "(555) 987-6543", app.Popup.ContentText)
+        Assert.Equal("Ortiz & Reyes" & vbCrLf & "Pat Lee" & vbCrLf & "(555) 987-6543", app.Popup.ContentText)
         app.Ring("5550001111", "CITY OF BOSTON", "2002")
         Assert.Equal("CITY OF BOSTON" & vbCrLf & vbCrLf & "(555) 000-1111", app.Popup.ContentText)
         Assert.False(app.Form.TransferToolStripMenuItem.Available)

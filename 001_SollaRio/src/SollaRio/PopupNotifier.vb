@@ -48,7 +48,7 @@ Namespace SollaRio
             window.Location = New Point(area.Right - Size.Width, area.Bottom - Size.Height)
 
             Dim body As New Panel With {.Dock = DockStyle.Fill, .BackColor = BodyColor, .Padding = TextPadding}
-            Dim content As New LinkLabel With {.Dock = DockStyle.Fill, .Text = ContentText, .Font = ContentFont,
+            Dim content As New LinkLabel With {.Dock = DockStyle.Fill, .Text = ContentText, .Font = ContentFont, .UseMnemonic = False,
                                                .LinkBehavior = LinkBehavior.HoverUnderline, .ActiveLinkColor = LinkHoverColor}
             AddHandler content.LinkClicked, Sub() RaiseEvent LinkClick()
             AddHandler content.MouseEnter, Sub() content.LinkColor = LinkHoverColor

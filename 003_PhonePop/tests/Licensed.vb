@@ -113,7 +113,8 @@ Public Class Licensed
         Form.NotifyIcon1.Visible = False
         Form.Dispose()
         For Each window As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType.Name <> "BalloonWindow").ToList
-            window.Dispose()
+            ' An Outlook item's window runs on a thread of its own.
+            If window.InvokeRequired Then window.BeginInvoke(New MethodInvoker(AddressOf window.Close)).AsyncWaitHandle.WaitOne(5000) Else window.Dispose()
         Next
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\NBX", False)
         If IO.Directory.Exists(Items) Then IO.Directory.Delete(Items, True)

@@ -29,8 +29,18 @@ Public Class PopupAndTrayTests
         app.Settle()
     End Sub
 
+    ''' <summary>The contact window that shows the text, once the Outlook stand-in has opened it.</summary>
+    Private Shared Function ContactWindow(ByVal shows As String) As Form
+        Dim window As Form = Nothing
+        Assert.True(Dialogs.WaitUntil(Function()
+                                          window = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Text = "ContactItem" AndAlso f.Controls.Count > 0 AndAlso f.Controls(0).Text.Contains(shows))
+                                          Return window IsNot Nothing
+                                      End Function))
+        Return window
+    End Function
+
     <Fact>
-    Public Sub ClickingTheCallTextAnswersAndAtLevelTwoOpensTheContact()
+    Public Sub ClickingTheCallTextAnswersAndAtLevelTwoOpensTheContactAndAtLevelThreeARingDoes()
         MySettings.Default.popupLevel = 2
         Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .BusinessTelephoneNumber = "(555) 123-4567"}
         contact.Save()
@@ -39,7 +49,10 @@ Public Class PopupAndTrayTests
         Assert.True(Phone.OnCall)
         Assert.Equal(MainForm.ICONSTATE.ICONSTATE_GREEN, app.IdleState)
         Assert.Equal("Phone call from Pat Lee,5551234567", Licensed.Saved(Of Outlook.JournalItem).Single.Subject)
-        Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Text = "ContactItem")
+        ContactWindow("FullName: Pat Lee")
+        MySettings.Default.popupLevel = 3
+        app.Ring("5550001111")
+        Assert.True(ContactWindow("BusinessTelephoneNumber: 5550001111").BeginInvoke(New MethodInvoker(Sub() Return)).AsyncWaitHandle.WaitOne(5000))
     End Sub
 
     <Fact>
@@ -91,7 +104,7 @@ Public Class PopupAndTrayTests
     Public Sub EditContactPrefillsANewContactAndRemindMeLaterSavesAnAppointment()
         app.Ring("5550001111")
         app.Form.EditContactToolStripMenuItem.PerformClick()
-        Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Text = "ContactItem" AndAlso f.Controls(0).Text.Contains("BusinessTelephoneNumber: 5550001111"))
+        ContactWindow("BusinessTelephoneNumber: 5550001111")
         Assert.Equal("Phone call from 5550001111", Licensed.Saved(Of Outlook.JournalItem).Single.Subject)
 
         Dim contact As New Outlook.ContactItem With {.FullName = "Pat Lee", .BusinessTelephoneNumber = "(555) 123-4567", .HomeTelephoneNumber = "(555) 222-3333"}

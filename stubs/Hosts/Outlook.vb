@@ -1,5 +1,5 @@
 ' Stand-in for Outlook (a host program, not to be had here): the Outlook object model members
-' PhonePop calls. Saved items are XML files in a folder, contacts\, journal\ and calendar\
+' PhonePop calls. Saved items are XML files in a folder, contact\, journal\ and appointment\
 ' under OUTLOOK_STANDIN_DIR (default: the user's local application data, OutlookStandIn), so
 ' a run can read them back. Items.Find searches the saved contacts with the
 ' "[Field]='value' or [Field]='value'" filters PhonePop builds; Display shows an item's fields
@@ -92,15 +92,24 @@ Namespace Outlook
             Return items
         End Function
 
-        ''' <summary>Shows the item's fields in a plain window.</summary>
+        ''' <summary>
+        ''' Shows the item's fields in a plain window. Outlook shows it in its own process, so the
+        ''' window has a thread and message loop of its own, whatever thread calls; modal waits
+        ''' until it is closed.
+        ''' </summary>
         Public Sub Display(ByVal modal As Boolean)
             Dim fields As New Text.StringBuilder
             For Each field As Reflection.PropertyInfo In Me.GetType.GetProperties
                 fields.AppendLine(field.Name & ": " & CStr(field.GetValue(Me)))
             Next
-            Dim window As New Form With {.Text = Me.GetType.Name, .Size = New Size(400, 300)}
-            window.Controls.Add(New TextBox With {.Multiline = True, .ReadOnly = True, .Dock = DockStyle.Fill, .Text = fields.ToString})
-            If modal Then window.ShowDialog() Else window.Show()
+            Dim shown As New Threading.Thread(Sub()
+                                                  Dim window As New Form With {.Text = Me.GetType.Name, .Size = New Size(400, 300)}
+                                                  window.Controls.Add(New TextBox With {.Multiline = True, .ReadOnly = True, .Dock = DockStyle.Fill, .Text = fields.ToString})
+                                                  System.Windows.Forms.Application.Run(window)
+                                              End Sub) With {.IsBackground = True}
+            shown.SetApartmentState(Threading.ApartmentState.STA)
+            shown.Start()
+            If modal Then shown.Join()
         End Sub
     End Class
 

@@ -108,9 +108,7 @@ Namespace SollaRio
 
         ''' <summary>Like Login, but sends nothing when the server's word does not come.</summary>
         Public Function CheckLogin(ByVal expect As String, ByVal send As String) As Boolean
-            If Not WaitFor(expect, False) Then Return False
-            Exec(send)
-            Return True
+            Return TransmitCRLF(expect, send)
         End Function
 
         Private Sub Send(ByVal text As String)

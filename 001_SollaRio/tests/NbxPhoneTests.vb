@@ -104,6 +104,9 @@ Public Class NbxPhoneTests
         Assert.Equal(NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_WOULDDISCONNECTCURRENTCALL, phone.Dial("1002"))
         Assert.Equal(NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_OK, phone.Dial("1002", True))
         Assert.Equal("1002", Line.Calls(1).CallInfo(CALLINFO_STRING.CalledIDNumber))
+        Settle()
+        Assert.Equal(CALL_STATE.Disconnected, Line.Calls(0).CallState)
+        Assert.Equal({True}, disconnects)
     End Sub
 
     <Fact>
@@ -195,6 +198,12 @@ Public Class NbxPhoneTests
 
     <Fact>
     Public Sub WithoutDialingRulesTheDigitsAreDialedAsTheyAreAfterAMessage()
+        Registry.LocalMachine.OpenSubKey(Rules & "\1\Rules\0", True).DeleteValue("Prefixes")
+        Using dialogs As New Dialogs
+            Assert.Equal(NbxPhone.NBXPHONE_ERROR.NBXPHONE_ERROR_OK, OpenPhone().Dial("555-1234"))
+            Assert.Equal(Globalization.NbxTitleError, dialogs.Seen.Single.Split(":"c)(0))
+        End Using
+        Assert.Equal("5551234", Line.Calls.Single.CallInfo(CALLINFO_STRING.CalledIDNumber))
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\NBX", False)
         Using dialogs As New Dialogs
             Assert.Equal("5551234", New NbxPhone.PhoneNumberTranslator().TranslatePhoneNumber("555-1234"))

@@ -58,6 +58,9 @@ Public Class SerialSourceTests
         source = Connect()
         Assert.Equal("R5.1.4", source.Version)
         Assert.Equal("0123456789", source.GetSerial)
+        nbx.AdminPassword = "changed"
+        Assert.Equal("", source.GetSerial)
+        Assert.Equal(SerialSource.NBXError.NBXERROR_NBXBADRESPONSE, source.GetLastError)
     End Sub
 
     <Fact>
@@ -66,6 +69,9 @@ Public Class SerialSourceTests
         Assert.Equal({2024, 7, 15, 15, 30}, {nbx.Clock.Year, nbx.Clock.Month, nbx.Clock.Day, nbx.Clock.Hour, nbx.Clock.Minute})
         Assert.True(nbx.DaylightSaving)
         Assert.Equal(New Date, New SerialSource("127.0.0.2").Time)
+        Dim source As SerialSource = Connect()
+        Assert.Equal(New Date, source.Time)
+        Assert.Equal(SerialSource.NBXError.NBXERROR_NBXBADRESPONSE, source.GetLastError)
     End Sub
 
     <Fact>
@@ -114,6 +120,7 @@ Public Class SerialSourceTests
 
     <Fact>
     Public Sub UsersComeThroughTheFirstAccessModeOrElseTheSecond()
+        Assert.Equal(SerialSource.NBXError.NBXERROR_OK, Connect().GetUsers)
         nbx.Users.Add(New User With {.Extension = "1001", .DeviceName = "Phone 1001", .FirstName = "Pat", .LastName = "Lee"})
         nbx.Users.Add(New User With {.Extension = "1002", .DeviceName = "Phone 1002", .FirstName = "Sam", .LastName = "Ray"})
         Dim source As SerialSource = Connect()
@@ -123,13 +130,14 @@ Public Class SerialSourceTests
         source = Connect()
         Assert.Equal(SerialSource.NBXError.NBXERROR_OK, source.GetUsers)
         Assert.Equal(2, source.Users.Length)
+        Assert.Equal({"1002", "Phone 1002", "Sam"}, {source.Users("Ray").Extension, source.Users("Ray").DeviceName, source.Users("Ray").FirstName})
     End Sub
 
     <Fact>
     Public Sub CallDataIsReadAndArchivedAndNeedsTheBillingPassword()
         Assert.Equal(SerialSource.NBXError.NBXERROR_NOCALLDATA, Connect().GetCallData(Today.AddDays(-1)))
         Assert.Equal(SerialSource.NBXError.NBXERROR_NEEDMOREINFO, New SerialSource("127.0.0.2").GetCallData(Today))
-        Assert.Equal(SerialSource.NBXError.NBXERROR_WOULDINITIALIZE, Connect().GetCallArchive(True))
+        Assert.Equal(SerialSource.NBXError.NBXERROR_WOULDINITIALIZE, Connect().GetCallArchive())
 
         nbx.Calls.Add(New CallRecord With {.Start = Today, .Type = 1, .Extension = "1002", .Name = "Sam Ray", .AccountCode = "", .Destination = "1002", .Seconds = 12, .Party = "5559876"})
         nbx.Calls.Add(New CallRecord With {.Start = Today.AddDays(-3).AddHours(16).AddMinutes(5), .Type = 2, .Extension = "1001", .Name = "Pat Lee", .AccountCode = "4004", .Destination = "95551234", .Seconds = 65, .Party = "5551234"})
@@ -138,7 +146,7 @@ Public Class SerialSourceTests
         Assert.Equal({Today.AddDays(-3).ToString("yyyy-MM-dd") & " 16:05 2 1001 Pat Lee 4004 95551234 65 5551234", Today.ToString("yyyy-MM-dd") & " 00:00 1 1002 Sam Ray  1002 12 5559876"},
                      DirectCast(source.CallData, SerialSource.CallDataType()).Select(Function(c) String.Join(" ", c.startTime.ToString("yyyy-MM-dd HH:mm"), CInt(c.theType), c.OriginatingExtension, c.OriginatingName, c.authCode, c.DestinationExtension, c.secondDuration, c.PartyCalled)))
 
-        Assert.Equal(SerialSource.NBXError.NBXERROR_OK, Connect().GetCallArchive())
+        Assert.Equal(SerialSource.NBXError.NBXERROR_OK, Connect().GetCallArchive(True))
         Assert.Equal(2, Connect().CallData.Length)
         nbx.Calls.Add(New CallRecord With {.Start = Today.AddMinutes(1), .Type = 1, .Extension = "1003", .Name = "Lou Kim", .AccountCode = "", .Destination = "1001", .Seconds = 5, .Party = "5550100"})
         Assert.Equal(SerialSource.NBXError.NBXERROR_OK, Connect().GetCallArchive())

@@ -221,7 +221,7 @@ Namespace NbxSwitch
         Private Function CallReport(ByVal since As Date) As String
             Dim made As List(Of CallRecord) = Calls.Where(Function(c) c.Start >= since).ToList
             If made.Count = 0 Then Return "<html><body>No calls in this period.</body></html>"
-            Dim page As New StringBuilder("<tr bgColor=#006A7F height=30>" & vbCrLf & "<td>Date</td><td>Extension</td>" & vbCrLf & "<td>Time</td><td>Duration</td>" & vbCrLf & "</tr>")
+            Dim page As New StringBuilder("<tr bgColor=#006A7F height=30>" & vbCrLf & "<td>Date</td><td>Extension</td>" & vbCrLf & "<td>Time</td><td>Duration</td>" & vbCrLf & "</tr>" & vbCrLf)
             Dim english As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
             For row As Integer = 0 To made.Count - 1
                 With made(row)

@@ -381,8 +381,8 @@ Public Class IMAPMailBox : Implements IDisposable
 #Region "don'tartclasses"
     ''' <summary>
     ''' Opens its own connection, separate from Reload's. ToDelete is ByRef and may be
-    ''' DeletionBuffer itself. The status seen on entry is restored only on the success path; early
-    ''' exits leave IMAP_STATUS_ERROR.
+    ''' DeletionBuffer itself. The status seen on entry is restored on the success and read-only
+    ''' paths; early exits leave IMAP_STATUS_ERROR and return the error.
     ''' </summary>
     Private Function FireDeletions(ByRef ToDelete As Generic.List(Of Integer)) As IMAPERROR
         Dim pos As Integer = 0
@@ -393,20 +393,18 @@ Public Class IMAPMailBox : Implements IDisposable
         If Not Me.Reader.Connect Then
             m_lasterr = IMAPERROR.IMAP_ERROR_CANTCONNECT
             Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR
-            ' Exit Function returns the enum default, IMAP_ERROR_OK, so callers must read
-            ' LastError or Status to see the failure.
-            Exit Function
+            Return m_lasterr
         End If
         With Reader
             .Login(Resources3.StringDecoder.GetDecodedString(6, Nothing), Resources3.StringDecoder.GetDecodedString(7, Nothing) & Me.m_username & Resources3.StringDecoder.GetDecodedString(8, Nothing) & m_password)
             If Not .CheckLogin(Resources3.StringDecoder.GetDecodedString(9, Nothing), Resources3.StringDecoder.GetDecodedString(10, Nothing)) Then
                 m_lasterr = IMAPERROR.IMAP_ERROR_BADCRDENTIALS
                 Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR
-                Exit Function
+                Return m_lasterr
             End If
             .WaitFor(0, Resources3.StringDecoder.GetDecodedString(9, Nothing))
             Dim tmpdir As String = .Response
-            If tmpdir = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR : Exit Function
+            If tmpdir = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR : Return m_lasterr
 
             If tmpdir.ToLower.Contains(Resources3.StringDecoder.GetDecodedString(11, Nothing)) Then 'Mailbox is read-only
                 'Server is configured to only read mailboxes
@@ -424,6 +422,7 @@ Public Class IMAPMailBox : Implements IDisposable
                 DeletionBuffer = ToDelete
                 m_lasterr = IMAPERROR.IMAP_ERROR_MAILBOXREADONLY
                 RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_MAILBOXREADONLY)
+                m_status_ = curstat
                 Return IMAPERROR.IMAP_ERROR_OK
             Else
                 LastWriteFails = 0
@@ -475,7 +474,8 @@ Public Class IMAPMailBox : Implements IDisposable
     End Sub
     ''' <summary>
     ''' Runs once. It waits up to 1400 ms (7 polls of 200 ms) for a running cycle to return to
-    ''' READY, then aborts the worker regardless. The cache is saved before the lists are released.
+    ''' READY, then aborts the worker unless the worker itself is disposing. The cache is saved
+    ''' before the lists are released.
     ''' </summary>
     Friend Overridable Sub ReleaseResources()
         If m_Disposed Then Exit Sub
@@ -487,7 +487,7 @@ Public Class IMAPMailBox : Implements IDisposable
             If timeout = 1400 Then Exit While
         End While
         Me.m_status_ = IMAPSTATUS.IMAP_STATUS_DISPOSED
-        UpdateThread.Abort() 'Abort the thread
+        If UpdateThread IsNot Thread.CurrentThread Then UpdateThread.Abort() 'Abort the thread, unless this is it
         If Reader.Connect Then
             Reader.GetDir(Resources3.StringDecoder.GetDecodedString(39, Nothing), False)
             Reader.Exec(Resources3.StringDecoder.GetDecodedString(37, Nothing))
@@ -713,12 +713,11 @@ Public Class IMAPMailBox : Implements IDisposable
                     input.Remove(currmsg.uniqueID) ' message read even though server said its unread
                 End If
             ElseIf input.Contains(currmsg.uniqueID) Then 'server knows no different
-                ' Assigning IsRead also sets m_changed, so these messages count as locally changed
-                ' on the next cycle.
-                currmsg.IsRead = False
+                ' The server's state is set on the field, so it does not count as a local edit.
+                currmsg.hasbeenRead = False
             Else
                 If Not currmsg.IsRead Then RaiseEvent MessageRead(currmsg.uniqueID)
-                currmsg.IsRead = True
+                currmsg.hasbeenRead = True
             End If
             Messages.Item(i) = currmsg 'save changes
         Next i

@@ -199,7 +199,7 @@ Public Class NbxPhone
 
     Public Event OnError(ByVal ErrCode As NBXPHONE_ERROR, ByVal ErrString As String)
 
-    Public Event OnNewCall(ByVal CallerAlpha As String, ByVal CallerID As String, ByVal OnCall As Boolean)
+    Public Event OnNewCall(ByVal CallerID As String, ByVal CallerAlpha As String, ByVal OnCall As Boolean)
 
 
     ''' <summary>
@@ -298,10 +298,11 @@ Public Class NbxPhone
 
             'Hang up the current line?
             If HangUpExisting Then
-                ' The old call is disposed without a Disconnect call and without an
-                ' OnCallDisconnect event.
+                ' The old call is disconnected and reported, as HangUp does.
+                Me.phonecall.Disconnect(DISCONNECT_CODE.Normal)
                 Me.phonecall.Dispose()
                 Me.phonecall = Nothing
+                RaiseEvent OnCallDisconnect(True)
             Else
                 Return (NBXPHONE_ERROR.NBXPHONE_ERROR_WOULDDISCONNECTCURRENTCALL)
             End If
@@ -870,6 +871,8 @@ Public Class NbxPhone
 
             Catch newe
                 MsgBox(Globalization.ExceptionText + System.Reflection.MethodBase.GetCurrentMethod.ReflectedType.Name + Globalization.InMethodText + System.Reflection.MethodBase.GetCurrentMethod.Name + Globalization.HasOccuredText + newe.ToString, MsgBoxStyle.Critical, Globalization.NbxTitleError)
+                ' As when the rules are missing, the digits are dialed as they are.
+                Return (NumericPhoneNumber)
 
             End Try
 

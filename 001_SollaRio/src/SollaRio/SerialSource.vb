@@ -257,19 +257,25 @@ Public Class SerialSource
             End Try
 
             Dim dateText As String
-            'format= Thursday, March 3, 2011 11:43 AM 619 |PST| -08:00
-            'order= Month,Day,Year Hours,minutes am/pm 619 |PST| UTC 
-            dateText = _ParseData(page, "Date</td><td class=cm align=center>", 40, 4) + ", "
-            dateText += _ParseData(page, ":</td><td class=cm align=center>", 41, 2) + ", "
-            dateText += _ParseData(page, " </td><td class=cm align=center>", 39, 2) + " "
-            dateText += _ParseData(page, "<td class=cm align=center>", 42, 2) + "/"
-            dateText += _ParseData(page, "<td class=cm align=center>", 42, 2) + " "
-            Dim position As Integer
-            position = page.IndexOf("</select</td></td></tr>")
-            position = page.IndexOf("<option selected", position) + 9
-            dateText += page.Substring(position, 2)
-            Return DateTime.ParseExact(dateText, "MMMM,dd,yyyy,hh,mm tt", _
-                                       New System.Globalization.CultureInfo("en-US", True))
+            Try
+                'format= Thursday, March 3, 2011 11:43 AM 619 |PST| -08:00
+                'order= Month,Day,Year Hours,minutes am/pm 619 |PST| UTC 
+                dateText = _ParseData(page, "Date</td><td class=cm align=center>", 40, 4) + ", "
+                dateText += _ParseData(page, ":</td><td class=cm align=center>", 41, 2) + ", "
+                dateText += _ParseData(page, " </td><td class=cm align=center>", 39, 2) + " "
+                dateText += _ParseData(page, "<td class=cm align=center>", 42, 2) + "/"
+                dateText += _ParseData(page, "<td class=cm align=center>", 42, 2) + " "
+                Dim position As Integer
+                position = page.IndexOf("</select</td></td></tr>")
+                position = page.IndexOf("<option selected", position) + 9
+                dateText += page.Substring(position, 2)
+                Return DateTime.ParseExact(dateText, "MMMM,dd,yyyy,hh,mm tt", _
+                                           New System.Globalization.CultureInfo("en-US", True))
+            Catch
+                ' A page that does not read as a date is a bad response, as a failed download is.
+                _LastError = NBXError.NBXERROR_NBXBADRESPONSE
+                Return Nothing
+            End Try
 
         End Get
         Set(ByVal value As DateTime)
@@ -410,6 +416,7 @@ Public Class SerialSource
 
                 addressList = addresses
                 For Each hostAddress As IPAddress In addressList
+                    If hostAddress.AddressFamily <> Sockets.AddressFamily.InterNetwork Then Continue For
                     broadcast = hostAddress.ToString
                     'Chop off the node address
                     broadcast = broadcast.Substring(0, broadcast.LastIndexOf("."))
@@ -436,8 +443,8 @@ Public Class SerialSource
                     arpProcess.Start()
                     arpProcess.WaitForExit()
                     arpOutput = arpProcess.StandardOutput.ReadToEnd
-                    If arpOutput.Contains("000d65") Then
-                        address = arpOutput.Substring(arpOutput.IndexOf("000d65") - 22, 22).Trim
+                    If arpOutput.Contains("00-0d-65") Then
+                        address = arpOutput.Substring(arpOutput.IndexOf("00-0d-65") - 22, 22).Trim
                         found = True
                     End If
                 Next
@@ -494,6 +501,7 @@ Public Class SerialSource
             responseStream = response.GetResponseStream()
             reader = New StreamReader(responseStream)
             page = reader.ReadToEnd()
+            response.Close()
         Catch
             _Error(NBXError.NBXERROR_NBXBADRESPONSE)
             Return NBXError.NBXERROR_NBXBADRESPONSE
@@ -578,7 +586,7 @@ Public Class SerialSource
         'Check for an archive and whether we want to initialize it, if it doesn't exist
         If Not _
             (My.Computer.FileSystem.FileExists("c:\nbxcalldata.dat")) Then
-            If Not (initialize) Then
+            If initialize Then
                 If DownloadCallData(Today.AddDays(-61)) <> NBXError.NBXERROR_OK Then Return _LastError
                 'Dump the data we just got into an archive file
                 _SaveArchive()
@@ -681,6 +689,7 @@ Public Class SerialSource
             responseStream = response.GetResponseStream()
             reader = New StreamReader(responseStream)
             page = reader.ReadToEnd()
+            response.Close()
 
             'comments seem to be after the end of the call data. NBX stores the comments and price rates 
             'and account codes after the call data, all in one big file. Now, they put the call comments 
@@ -765,6 +774,7 @@ Public Class SerialSource
                         _CallDataArray(commentIndex).authCode = Regex.Match(comment, "<td width=10% nowrap =right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
                     Else
                         _CallDataArray(commentIndex).OriginatingExtension = Regex.Match(comment, "<td width=20%>(.*)</td>", RegexOptions.Singleline).Groups(1).ToString
+                        _CallDataArray(commentIndex).authCode = String.Empty
                     End If
 
                     _CallDataArray(commentIndex).OriginatingName = Regex.Match(comment, "<td colspan=3 width=35% align=center>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
@@ -780,6 +790,8 @@ Public Class SerialSource
 
 
             Next
+            ' Empty rows leave no record, so the slots kept for them go.
+            ReDim Preserve _CallDataArray(count - 1)
 
         Catch
             _Error(NBXError.NBXERROR_NBXBADRESPONSE)
@@ -953,12 +965,13 @@ Public Class SerialSource
             End If
             Dim Request As WebRequest = WebRequest.Create("http://" + _Address + "/reset_msk_c.bin")
             Request.Credentials = New NetworkCredential("admin", _AdminPassword)
-            response = Request.GetResponse
 
             Try
+                response = Request.GetResponse
                 responseStream = response.GetResponseStream()
                 reader = New StreamReader(responseStream)
                 page = reader.ReadToEnd()
+                response.Close()
             Catch
                 _Error(NBXError.NBXERROR_NBXBADRESPONSE)
                 result = String.Empty : Return result
@@ -1000,6 +1013,7 @@ Public Class SerialSource
                 syshostStream = syshostResponse.GetResponseStream()
                 syshostReader = New IO.StreamReader(syshostStream)
                 syshostText = syshostReader.ReadToEnd()
+                syshostResponse.Close()
             Catch
                 _Error(NBXError.NBXERROR_NBXBADRESPONSE)
                 result = String.Empty : Return result
@@ -1043,6 +1057,7 @@ Public Class SerialSource
             responseStream = response.GetResponseStream()
             reader = New StreamReader(responseStream)
             page = reader.ReadToEnd()
+            response.Close()
         Catch
             _Error(NBXError.NBXERROR_NBXBADRESPONSE)
             Return NBXError.NBXERROR_NBXBADRESPONSE
@@ -1055,6 +1070,10 @@ Public Class SerialSource
             Return NBXError.NBXERROR_NBXBADRESPONSE
         End If
         startPos = page.IndexOf("<name='0'", startPos)
+        If startPos = -1 Then
+            _Error(NBXError.NBXERROR_NORECORDS)
+            Return NBXError.NBXERROR_NORECORDS
+        End If
 
         'cut off the parts we don't want
         Dim endPos As Integer
@@ -1141,6 +1160,7 @@ Public Class SerialSource
             responseStream = response.GetResponseStream()
             reader = New StreamReader(responseStream)
             page = reader.ReadToEnd()
+            response.Close()
         Catch
             _Error(NBXError.NBXERROR_NBXBADRESPONSE)
             Return NBXError.NBXERROR_NBXBADRESPONSE
@@ -1153,6 +1173,10 @@ Public Class SerialSource
             Return NBXError.NBXERROR_NBXBADRESPONSE
         End If
         startPos = page.IndexOf("<name='0'", startPos)
+        If startPos = -1 Then
+            _Error(NBXError.NBXERROR_NBXBADRESPONSE)
+            Return NBXError.NBXERROR_NBXBADRESPONSE
+        End If
 
         'cut off the parts we don't want
         Dim endPos As Integer
@@ -1216,6 +1240,7 @@ Public Class SerialSource
             responseStream = response.GetResponseStream()
             reader = New StreamReader(responseStream)
             page = reader.ReadToEnd()
+            response.Close()
         Catch
             _Error(NBXError.NBXERROR_NBXBADRESPONSE)
             Return NBXError.NBXERROR_NBXBADRESPONSE
@@ -1241,18 +1266,18 @@ Public Class SerialSource
             '[8]=BoolExcludeDir
             '[9]=BoolExcludeAutoAttendantFwd
 
-            fieldMatches = Regex.Matches(entry.Value, "(?<=\').*?(?=\')", RegexOptions.Singleline)
+            fieldMatches = Regex.Matches(entry.Value, "'(.*?)'", RegexOptions.Singleline)
 
             slot = index
 
             With _UserArray(slot)
-                .Extension = Regex.Match(fieldMatches(1).Groups(1).ToString, "\\x20([0-9]*)", RegexOptions.Singleline).Groups(1).ToString
+                .Extension = Regex.Match(fieldMatches(0).Groups(1).ToString, "\\x20([0-9]*)", RegexOptions.Singleline).Groups(1).ToString
 
-                .DeviceName = fieldMatches(2).Groups(1).ToString.Trim
+                .DeviceName = fieldMatches(1).Groups(1).ToString.Trim
 
-                .FirstName = fieldMatches(3).Groups(1).ToString.Trim
+                .FirstName = fieldMatches(2).Groups(1).ToString.Trim
 
-                .LastName = fieldMatches(4).Groups(1).ToString.Trim
+                .LastName = fieldMatches(3).Groups(1).ToString.Trim
 
                 index += 1
             End With
@@ -1668,6 +1693,7 @@ Public Class SerialSource
 
                 Sock.EndReceive(result, endpoint)
                 m_sock.DropMulticastGroup(System.Net.IPAddress.Parse("224.0.0.224"))
+                m_sock.Close()
 
                 m_Address = endpoint.Address.ToString
                 m_Found = True

@@ -105,6 +105,7 @@ Public Class TextPrint
                 Brushes.Black,
                 rectPrintingArea,
                 textFormat)
+        textFormat.Dispose()
 
         'Und erhöht den Zeichenzähler um die im String enthaltenen Zeichen. 
         'So geht es immer weiter bis alle Seiten gedruckt sind...

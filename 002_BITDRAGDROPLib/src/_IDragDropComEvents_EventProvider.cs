@@ -66,7 +66,8 @@ namespace BITDRAGDROPLib
 			Monitor.Enter(this);
 			try
 			{
-				int cnt = m_aEventSinkHelpers.Count;
+				// With no handler added, or the last one removed, there is no list and nothing to remove.
+				int cnt = m_aEventSinkHelpers == null ? 0 : m_aEventSinkHelpers.Count;
 				for (int i = 0; i < cnt; i++)
 				{
 					_IDragDropComEvents_SinkHelper EventSinkHelper = (_IDragDropComEvents_SinkHelper)m_aEventSinkHelpers[i];

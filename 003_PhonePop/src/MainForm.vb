@@ -67,6 +67,8 @@ Public Class MainForm
         SoftLicense = New SollaRio.Licensing.RegistrationKey(My.Settings.regKey)
 
         If SoftLicense.IsValid(ProductCodes.OCP) Then
+            ' Loaded first, so a close that follows a failed start saves what was loaded.
+            LoadData()
             Try
                 oApp = New Outlook.ApplicationClass
                 oNS = oApp.GetNamespace("MAPI")
@@ -75,6 +77,7 @@ Public Class MainForm
             Catch ex As Exception
                 MsgBox("Cannot communicate with Outlook. Make sure Outlook is installed and working correctly.", MsgBoxStyle.Critical, "OCP Critical Error")
                 Application.Exit()
+                Exit Sub
             End Try
 
             Try
@@ -96,6 +99,7 @@ Public Class MainForm
             Catch ex As Exception
                 MsgBox("Cannot initialize communication with the phone. Please check to make sure the NBX TSP is installed and set up with your extension, you are using the latest version of the NBX TSP available, and make sure your phone system is working.", MsgBoxStyle.Critical, "OCP Critical Error")
                 Application.Exit()
+                Exit Sub
             End Try
 
             lblUnregistered.Visible = False
@@ -106,8 +110,7 @@ Public Class MainForm
             ' rings.
             RingAnimate.Interval = 50
             lblSeconds.Text = TrackBar1.Value & " seconds"
-            dropHandler.RegisterDragDropWnd()
-            LoadData()
+            If Not IsNothing(dropHandler) Then dropHandler.RegisterDragDropWnd()
             Me.ShowInTaskbar = False
             Me.Hide()
         Else
@@ -159,6 +162,8 @@ Public Class MainForm
         Dim textDoDisplay As String = String.Empty
         Dim delimiter As String = String.Empty
 
+        ' The contact of an earlier call is not this caller's.
+        oCt = Nothing
         If CallerID <> "" Then
             ' Outlook stores numbers as formatted text, so the formatted form is tried first and
             ' the raw digits second. oCt keeps the match for the popup menu actions that run after
@@ -552,10 +557,11 @@ Public Class MainForm
                 menuSpeedDial1.Text = ToolStripTextBox1.Text
             End If
         Else
-            menuSpeedDial5.Text = menuSpeedDial4.Text
-            menuSpeedDial4.Text = menuSpeedDial3.Text
-            menuSpeedDial3.Text = menuSpeedDial2.Text
-            menuSpeedDial2.Text = menuSpeedDial1.Text
+            ' The number moves up to the top, and only the slots above its old one shift down.
+            If menuSpeedDial5.Text = ToolStripTextBox1.Text Then menuSpeedDial5.Text = menuSpeedDial4.Text : menuSpeedDial4.Text = ToolStripTextBox1.Text
+            If menuSpeedDial4.Text = ToolStripTextBox1.Text Then menuSpeedDial4.Text = menuSpeedDial3.Text : menuSpeedDial3.Text = ToolStripTextBox1.Text
+            If menuSpeedDial3.Text = ToolStripTextBox1.Text Then menuSpeedDial3.Text = menuSpeedDial2.Text : menuSpeedDial2.Text = ToolStripTextBox1.Text
+            If menuSpeedDial2.Text = ToolStripTextBox1.Text Then menuSpeedDial2.Text = menuSpeedDial1.Text : menuSpeedDial1.Text = ToolStripTextBox1.Text
             menuSpeedDial1.Text = ToolStripTextBox1.Text
         End If
         idleState = ICONSTATE.ICONSTATE_GREEN
@@ -576,6 +582,11 @@ Public Class MainForm
         End If
     End Sub
 
+    Private Sub MainForm_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+        ' The minimize button raises no ResizeEnd, so minimizing is handled here too.
+        If Me.WindowState = FormWindowState.Minimized Then MainForm_ResizeEnd(sender, e)
+    End Sub
+
     Private Sub TrackBar1_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TrackBar1.ValueChanged
         lblSeconds.Text = TrackBar1.Value & " seconds"
         ' The TrackBar is bound to popUpDelay, so saving here keeps the new delay.
@@ -583,6 +594,7 @@ Public Class MainForm
     End Sub
 
     Private Sub SaveAndMinimizeToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveAndMinimizeToolStripMenuItem1.Click
+        SaveData()
         Me.Close()
     End Sub
 
@@ -709,12 +721,16 @@ Public Class MainForm
             body &= "Exception info:" & vbCrLf
             body &= "Source: " & ex.Source & vbCrLf
             body &= "Message: " & ex.Message & vbCrLf
-            body &= "Target Site: " & ex.TargetSite.Name & vbCrLf
+            body &= "Target Site: " & ex.TargetSite?.Name & vbCrLf
             body &= "Stack trace: " & ex.StackTrace
 
             Dim mail As New MailMessage("ocperror@company.example", "softwarebug@company.example", "OCP ERROR - " & My.Computer.Name, body)
             Dim smtp As New SmtpClient(My.Settings.errorMailServer)
-            smtp.Send(mail)
+            ' The caller's own error message still shows when the mail cannot be sent.
+            Try
+                smtp.Send(mail)
+            Catch
+            End Try
         End If
     End Sub
 
@@ -732,7 +748,7 @@ Public Class MainForm
                 Schedules = sformatter.Deserialize(dataFile)
                 dataFile.Close()
             Catch
-                dataFile.Close()
+                If Not IsNothing(dataFile) Then dataFile.Close()
                 My.Computer.FileSystem.DeleteFile("Schedules.dat")
             End Try
         End If
@@ -745,15 +761,15 @@ Public Class MainForm
                 TransferRules = tformatter.Deserialize(dataFile)
                 dataFile.Close()
             Catch
-                dataFile.Close()
+                If Not IsNothing(dataFile) Then dataFile.Close()
                 My.Computer.FileSystem.DeleteFile("TransferRules.dat")
             End Try
         End If
     End Sub
 
     ''' <summary>
-    ''' FileMode.Create overwrites the existing files. This runs only from FormClosing when the form
-    ''' is really closing.
+    ''' FileMode.Create overwrites the existing files. This runs from FormClosing when the form is
+    ''' really closing, and from Save and Minimize.
     ''' </summary>
     Public Sub SaveData()
         Dim ffile As FileStream

@@ -24,8 +24,10 @@ Public Class ScheduleItem
     End Sub
 
     Public Function IsActive(ByVal isAway As Boolean) As Boolean
-        ' An "Away" schedule is active whenever isAway is set, whatever its times.
-        If m_name = "Away" And isAway = True Then Return True
+        ' An "Away" schedule is active exactly when isAway is set, and a "Disabled" one never is,
+        ' whatever their times.
+        If m_name = "Away" Then Return isAway
+        If m_name = "Disabled" Then Return False
         Dim currentTime As TimeSpan
         ' Only times of day are compared, whatever day the start and stop were parsed on; going
         ' through the short time string drops the seconds.

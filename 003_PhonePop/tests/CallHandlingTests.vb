@@ -58,6 +58,8 @@ Public Class CallHandlingTests
     <InlineData("555*", "9995551234", "Always", False)>
     <InlineData("1234", "5551234", "Always", False)>
     <InlineData("5551234", "5551234", "Away", True)>
+    <InlineData("5551234", "5551234", "Away, but present", False)>
+    <InlineData("5551234", "5551234", "Disabled", False)>
     <InlineData("5551234", "5551234", "now", True)>
     <InlineData("5551234", "5551234", "later today", False)>
     <InlineData("5551234", "5551234", "overnight, now in it", True)>
@@ -69,8 +71,8 @@ Public Class CallHandlingTests
             {"later today", New ScheduleItem(Clock(1), Clock(2), "Later")},
             {"overnight, now in it", New ScheduleItem(Clock(61), Clock(60), "Night")},
             {"overnight, now outside", New ScheduleItem(Clock(2), Clock(-2), "Night")}}
-        app.Form.mnuAway.Checked = True
-        app.Form.TransferRules.Add(New TransferRule(pattern, "2002", If(windows.ContainsKey(schedule), windows(schedule), app.Form.GetScheduleFromName(schedule))))
+        app.Form.mnuAway.Checked = schedule <> "Away, but present"
+        app.Form.TransferRules.Add(New TransferRule(pattern, "2002", If(windows.ContainsKey(schedule), windows(schedule), app.Form.GetScheduleFromName(schedule.Split(","c)(0)))))
         Dim theCall As TCall = app.Ring(caller)
         Assert.Equal(If(transfers, "2002", Nothing), theCall.TransferredTo)
         Assert.Equal(transfers, app.Popup Is Nothing)

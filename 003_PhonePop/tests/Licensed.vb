@@ -30,6 +30,7 @@ Public Class Licensed
         ' Form1_Load, which would stop at the licence check.
         GetType(Form).GetEvent("Load").RemoveEventHandler(Form, [Delegate].CreateDelegate(GetType(EventHandler), Form, "Form1_Load"))
         Form.Show()
+        Form.LoadData()
         Dim outlook As New Outlook.ApplicationClass
         Member("oApp") = outlook
         Member("oNS") = outlook.GetNamespace("MAPI")
@@ -40,7 +41,6 @@ Public Class Licensed
         Handle("DrawNotificationIcon", MainForm.ICONSTATE.ICONSTATE_GREEN)
         Member("RingAnimate").Interval = 50
         Member("dropHandler").RegisterDragDropWnd()
-        Form.LoadData()
         Form.ShowInTaskbar = False
         Form.Hide()
         Line = TTapi.Line("1001")

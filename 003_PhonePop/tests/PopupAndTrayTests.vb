@@ -116,6 +116,9 @@ Public Class PopupAndTrayTests
         Assert.Equal("Pat Lee" & vbCrLf & "Business: (555) 123-4567" & vbCrLf & "Home: (555) 222-3333", reminder.Body)
         Assert.InRange(reminder.Start, Now.AddMinutes(14), Now.AddMinutes(15))
         Assert.True(reminder.ReminderSet)
+        app.Ring("", "")
+        app.Form.MinutesToolStripMenuItem1.PerformClick()
+        Assert.Equal("", Licensed.Saved(Of Outlook.AppointmentItem).Single(Function(a) a.Subject = "Call reminder - ").Body & "")
     End Sub
 
     <Fact>
@@ -169,6 +172,11 @@ Public Class PopupAndTrayTests
             Assert.Equal("Office", restarted.Schedules.Single.Name)
             Assert.Equal({"555*", "2002", "Office"}, {restarted.TransferRules.Single.CallFrom, restarted.TransferRules.Single.CallTo, restarted.TransferRules.Single.Schedule.Name})
         End Using
+        Using held As New IO.FileStream("Schedules.dat", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None), restarted As New MainForm
+            restarted.LoadData()
+            Assert.Empty(restarted.Schedules)
+            Assert.Equal("555*", restarted.TransferRules.Single.CallFrom)
+        End Using
     End Sub
 
     <Fact>
@@ -195,6 +203,10 @@ Public Class PopupAndTrayTests
         Assert.Contains(" : Could not do ContactPopup", IO.File.ReadAllText("debuglog.txt"))
         Assert.Contains("Subject: OCP ERROR - ", mail)
         Assert.Contains("Target Site: ContactPopup", mail)
+        Using dialogs As New Dialogs
+            app.Form.EditContactToolStripMenuItem.PerformClick()
+            Assert.Single(dialogs.Seen)
+        End Using
     End Sub
 
     ''' <summary>Takes one mail as an SMTP server would and returns what was sent.</summary>

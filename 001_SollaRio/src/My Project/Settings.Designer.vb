@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Namespace Host
+Namespace My
 
     <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "8.0.0.0"), _
      Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
@@ -19,7 +19,7 @@ Namespace Host
     End Class
 End Namespace
 
-Namespace Host
+Namespace My
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
@@ -27,9 +27,9 @@ Namespace Host
     Friend Module SettingsModule
 
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
-        Friend ReadOnly Property Settings() As Global.Host.ProjectSettings
+        Friend ReadOnly Property Settings() As Global.My.ProjectSettings
             Get
-                Return Global.Host.ProjectSettings.Default
+                Return Global.My.ProjectSettings.Default
             End Get
         End Property
     End Module

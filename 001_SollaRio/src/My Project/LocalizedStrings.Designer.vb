@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Namespace Resources2
+Namespace My.Resources
     
     '''<summary>
     '''  A strongly-typed resource class, for looking up localized strings, etc.

@@ -11,29 +11,8 @@ namespace BITDRAGDROPLib
 		private UCOMIConnectionPoint m_ConnectionPoint;
 		private void Init()
 		{
-			UCOMIConnectionPoint pCP = null;
-			Guid g = new Guid(
-				new byte[]
-				{
-					(byte) 0x7F,
-					(byte) 0x03,
-					(byte) 0xB7,
-					(byte) 0x8F,
-					(byte) 0x56,
-					(byte) 0x48,
-					(byte) 0xD4,
-					(byte) 0x11,
-					(byte) 0x81,
-					(byte) 0xEC,
-					(byte) 0x00,
-					(byte) 0x50,
-					(byte) 0xBA,
-					(byte) 0xD3,
-					(byte) 0x12,
-					(byte) 0xBD
-				});
-			m_ConnectionPointContainer.FindConnectionPoint(ref g, out pCP);
-			m_ConnectionPoint = pCP;
+			Guid g = typeof(_IDragDropComEvents).GUID;
+			m_ConnectionPointContainer.FindConnectionPoint(ref g, out m_ConnectionPoint);
 			m_aEventSinkHelpers = new ArrayList();
 		}
 		public void add_DropedSourceText(_IDragDropComEvents_DropedSourceTextEventHandler handler)

@@ -135,12 +135,10 @@ Public Class SerialSource
     End Property
 
     Friend Function FindAccountCodeByCode(ByVal code As String) As AccountCodeType
-        Dim found As AccountCodeType
         Dim notFound As AccountCodeType
 
         For Each accountCode As AccountCodeType In _AccountCodeArray
-            found = accountCode
-            If accountCode.Code = code Then Return found
+            If accountCode.Code = code Then Return accountCode
         Next
         Return notFound
     End Function
@@ -294,7 +292,6 @@ Public Class SerialSource
             ' &hour=
             ' &minute=
             ' &AM/PM
-            Dim urlParts As String()
 
             If (_Address = "") Or (_AdminPassword = "") Then
                 Return
@@ -313,11 +310,9 @@ Public Class SerialSource
                 position = page.IndexOf("<option selected") + 21
                 If page.Substring(position, 1) = "Y" Then dstFlag = "&DST=Enabled" Else dstFlag = String.Empty
 
-                urlParts = {"http://", _Address, "/status_v625.wfm?cmd=set&month=", value.Month, _
-                       "&day=", value.Day, "&year=", value.Year, "&hour=", value.Hour Mod 12, "&minute=", value.Minute, _
-                       "&ampm=", ampm, "&TZ=", timeZone, dstFlag, "&action=SET"}
-
-                url = String.Concat(urlParts)
+                url = "http://" & _Address & "/status_v625.wfm?cmd=set&month=" & value.Month & _
+                       "&day=" & value.Day & "&year=" & value.Year & "&hour=" & value.Hour Mod 12 & "&minute=" & value.Minute & _
+                       "&ampm=" & ampm & "&TZ=" & timeZone & dstFlag & "&action=SET"
 
                 page = client.DownloadString(url)
             Catch
@@ -333,12 +328,10 @@ Public Class SerialSource
     End Property
 
     Friend Function FindUserByName(ByVal name As String) As UserType
-        Dim found As UserType
         Dim notFound As UserType
 
         For Each user As UserType In _UserArray
-            found = user
-            If user.FirstName = name Or found.LastName = name Or found.Extension = name Then Return found
+            If user.FirstName = name Or user.LastName = name Or user.Extension = name Then Return user
         Next
         Return notFound
     End Function
@@ -392,12 +385,10 @@ Public Class SerialSource
     End Function
 
     Friend Shared Function DiscoverDevice(ByRef address As String) As NBXError
-        Dim result As NBXError = NBXError.NBXERROR_OK
         Dim found As Boolean = False
         Dim waited As Integer = 0
 
         Try
-            found = False
             If My.Computer.Network.IsAvailable Then
 
                 'We're going to fire an arping process for each IP address we have, 
@@ -409,13 +400,11 @@ Public Class SerialSource
                 Dim broadcast As String = Nothing
                 Dim arpingProcess As Process = Nothing
                 Dim arpOutput As String
-                Dim addressList As IPAddress()
                 'Get the IP address list for the host
                 hostEntry = Dns.GetHostEntry(Environment.MachineName)
                 addresses = hostEntry.AddressList
 
-                addressList = addresses
-                For Each hostAddress As IPAddress In addressList
+                For Each hostAddress As IPAddress In addresses
                     If hostAddress.AddressFamily <> Sockets.AddressFamily.InterNetwork Then Continue For
                     broadcast = hostAddress.ToString
                     'Chop off the node address
@@ -450,22 +439,18 @@ Public Class SerialSource
                 Next
 
 
-                waited = 0
                 While Not (finder.Found) And (waited < 1000)
                     Thread.Sleep(200)
                     waited += 200
                 End While
                 If finder.Found Then
                     address = finder.FoundAddress
-                    result = NBXError.NBXERROR_OK
-                    Return result
+                    Return NBXError.NBXERROR_OK
                 End If
                 If found Then
-                    result = NBXError.NBXERROR_OK
-                    Return result
+                    Return NBXError.NBXERROR_OK
                 End If
-                result = NBXError.NBXERROR_NBXBADRESPONSE
-                Return result
+                Return NBXError.NBXERROR_NBXBADRESPONSE
             End If
         Catch
         End Try
@@ -483,7 +468,7 @@ Public Class SerialSource
         Dim responseStream As Stream
         Dim reader As StreamReader
         Dim response As HttpWebResponse
-        Dim offset As Object
+        Dim offset As Integer
         Dim fields As String()
         Dim index As Integer
 
@@ -527,12 +512,12 @@ Public Class SerialSource
 
         'kill all carriage returns, tabs, nulls, and the section markers
         data = data.Replace(vbCrLf, String.Empty)
-        data = data.Replace(Chr(9), "")
+        data = data.Replace(vbTab, "")
         data = data.Substring(1, data.Length - 1)
 
         'parse records
         Dim separators As Char()
-        separators = {Chr(60)}
+        separators = {"<"c}
 
 
         Dim records As String()
@@ -576,9 +561,7 @@ Public Class SerialSource
     Friend Function LoadCallArchive(ByVal initialize As Boolean) As NBXError
         Dim i As Long
         Dim result As NBXError = NBXError.NBXERROR_OK
-        Dim callEntry As CallDataType
         Dim isNew As Boolean
-        Dim upper As Long
 
         If (_Address = "") Or (_BillingPassword = "") Then
             Return NBXError.NBXERROR_NEEDMOREINFO
@@ -617,13 +600,11 @@ Public Class SerialSource
 
         Dim newCalls As New Stack(Of CallDataType)
         For Each currentCall As CallDataType In _CallDataArray
-            callEntry = currentCall
             isNew = True
-            upper = lastCallData.GetUpperBound(0)
-            For i = 0 To upper
-                If lastCallData(i).startTime = callEntry.startTime Then isNew = False : Exit For
+            For i = 0 To lastCallData.GetUpperBound(0)
+                If lastCallData(i).startTime = currentCall.startTime Then isNew = False : Exit For
             Next
-            If isNew Then newCalls.Push(callEntry)
+            If isNew Then newCalls.Push(currentCall)
         Next
         'Now, increase the size of the last call data array by the number of new entries
         Dim oldUpper As Long
@@ -648,7 +629,6 @@ Public Class SerialSource
 
     Friend Function DownloadCallData(ByVal startDate As DateTime) As NBXError
         Dim page As String
-        Dim result As NBXError = NBXError.NBXERROR_OK
         Dim responseStream As Stream
         Dim request As WebRequest
         Dim count As Long
@@ -660,10 +640,6 @@ Public Class SerialSource
         Dim comments As List(Of String)
         Dim fields As String()
         Dim stamp As String
-        Dim urlParts As String()
-        Dim separators As Char()
-        Dim rowIndex As Integer = 0
-        Dim commentIndex As Integer = 0
 
 
         If (_Address = String.Empty) Or _
@@ -676,11 +652,10 @@ Public Class SerialSource
 
             'DOWNLOAD CALL DATA HERE
 
-            urlParts = {"http://", _Address, "/acctcodereport.acs?PSWD=", _BillingPassword, _
-                        "&SDATE=", Format(startDate, "M/d/yyyy"), _
-                        "&PDATE=", Format(startDate, "M/d/yyyy"), _
-                        "&ACTC=", Format(startDate, "M/d/yyyy")}
-            request = WebRequest.Create(String.Concat(urlParts))
+            request = WebRequest.Create("http://" & _Address & "/acctcodereport.acs?PSWD=" & _BillingPassword & _
+                        "&SDATE=" & Format(startDate, "M/d/yyyy") & _
+                        "&PDATE=" & Format(startDate, "M/d/yyyy") & _
+                        "&ACTC=" & Format(startDate, "M/d/yyyy"))
 
 
             request.Credentials = CredentialCache.DefaultCredentials
@@ -714,12 +689,10 @@ Public Class SerialSource
             If lines.GetLength(0) < 2 Then
                 If _CallDataTime > Now Then
                     _Error(NBXError.NBXERROR_REQFUTUREDATA)
-                    result = NBXError.NBXERROR_REQFUTUREDATA
-                    Return result
+                    Return NBXError.NBXERROR_REQFUTUREDATA
                 Else
                     _Error(NBXError.NBXERROR_NOCALLDATA)
-                    result = NBXError.NBXERROR_NOCALLDATA
-                    Return result
+                    Return NBXError.NBXERROR_NOCALLDATA
                 End If
             End If
 
@@ -727,21 +700,17 @@ Public Class SerialSource
             ReDim _CallDataArray(0 To lines.GetUpperBound(0) - 1 + comments.Count)
 
             For Each line As String In lines
-                text = line
-                text = text.Replace("<tr bgColor=#C1E1E7>", String.Empty).Replace("<tr bgColor=#C1E0E7>", String.Empty)
+                text = line.Replace("<tr bgColor=#C1E1E7>", String.Empty).Replace("<tr bgColor=#C1E0E7>", String.Empty)
 
                 If text <> String.Empty Then
 
-                    separators = {","}
+                    fields = text.Replace("&nbsp;", String.Empty).Split(","c)
 
-                    fields = text.Replace("&nbsp;", String.Empty).Split(separators)
-
-                    rowIndex = count
                     fields(0) = fields(0).Replace("<tr bgColor=#C1E1E7>", String.Empty)
 
                     stamp = fields(0) + "," + fields(1) + " " + fields(14)
 
-                    With _CallDataArray(rowIndex)
+                    With _CallDataArray(count)
                         .theType = Val(fields(5))
                         .OriginatingExtension = fields(6)
                         .OriginatingName = fields(7)
@@ -758,32 +727,30 @@ Public Class SerialSource
             Next
 
             For Each comment As String In comments
-                text = comment
                 stamp = String.Concat( _
                     Regex.Match(comment, "<td width=20%>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString, " ", _
                     Regex.Match(comment, "<td width=9% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString _
                 )
 
-                commentIndex = count
-                With _CallDataArray(commentIndex)
+                With _CallDataArray(count)
 
                     .theType = Val(Regex.Match(comment, "<td width=1\d% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString)
 
                     If .theType = CallType.CALLTYPE_OUTGOING Then
-                        _CallDataArray(commentIndex).OriginatingExtension = Regex.Match(comment, "<td width=9% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
-                        _CallDataArray(commentIndex).authCode = Regex.Match(comment, "<td width=10% nowrap =right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
+                        .OriginatingExtension = Regex.Match(comment, "<td width=9% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
+                        .authCode = Regex.Match(comment, "<td width=10% nowrap =right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
                     Else
-                        _CallDataArray(commentIndex).OriginatingExtension = Regex.Match(comment, "<td width=20%>(.*)</td>", RegexOptions.Singleline).Groups(1).ToString
-                        _CallDataArray(commentIndex).authCode = String.Empty
+                        .OriginatingExtension = Regex.Match(comment, "<td width=20%>(.*)</td>", RegexOptions.Singleline).Groups(1).ToString
+                        .authCode = String.Empty
                     End If
 
-                    _CallDataArray(commentIndex).OriginatingName = Regex.Match(comment, "<td colspan=3 width=35% align=center>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
+                    .OriginatingName = Regex.Match(comment, "<td colspan=3 width=35% align=center>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
 
-                    _CallDataArray(commentIndex).secondDuration = Val(Regex.Match(comment, "<td width=12% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString)
+                    .secondDuration = Val(Regex.Match(comment, "<td width=12% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString)
 
-                    _CallDataArray(commentIndex).PartyCalled = Regex.Match(comment, "<td width=35% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
+                    .PartyCalled = Regex.Match(comment, "<td width=35% align=right>(.+)</td>", RegexOptions.Singleline).Groups(1).ToString
 
-                    _CallDataArray(commentIndex).DestinationExtension = _CallDataArray(commentIndex).PartyCalled
+                    .DestinationExtension = .PartyCalled
                 End With
 
                 count += 1
@@ -795,8 +762,7 @@ Public Class SerialSource
 
         Catch
             _Error(NBXError.NBXERROR_NBXBADRESPONSE)
-            result = NBXError.NBXERROR_NBXBADRESPONSE
-            Return result
+            Return NBXError.NBXERROR_NBXBADRESPONSE
         End Try
         Array.Sort(_CallDataArray, New NbxCallComparer())
         _LastError = NBXError.NBXERROR_OK
@@ -823,7 +789,6 @@ Public Class SerialSource
         Dim messageBytes As Byte() = Nothing
         Dim line As String = String.Empty
         Dim stamp As String
-        Dim loginParts As String()
         Dim messageCount As Integer
         Dim i As Integer
 
@@ -837,9 +802,7 @@ Public Class SerialSource
             Return NBXError.NBXERROR_NOCONNECT
         End If
         ' Log in on NBX
-        loginParts = {"login ", Trim(Str(mailbox)), " ", password, vbCrLf}
-
-        theNBX.TransmitCRLF("Login: ", String.Concat(loginParts))
+        theNBX.TransmitCRLF("Login: ", "login " & Trim(Str(mailbox)) & " " & password & vbCrLf)
 
 
         ' Normally would check for user prompt for password here, 
@@ -880,7 +843,7 @@ Public Class SerialSource
 
                 'Suggest a filename for the download based on the message size
                 startPos = (line.IndexOf("Size = ")) + 8
-                endPos = line.IndexOf(Chr(34), startPos)
+                endPos = line.IndexOf(ControlChars.Quote, startPos)
                 line = line.Substring(startPos, endPos - startPos)
                 line = Trim(Str(Val(line) * 1.34) + 400)
                 _Filename = line
@@ -945,7 +908,6 @@ Public Class SerialSource
     End Function
 
     Friend Function ReadSerial() As String
-        Dim result As String
         Dim endPos As Integer = 0
         Dim response As HttpWebResponse
         Dim startPos As Integer
@@ -974,7 +936,7 @@ Public Class SerialSource
                 response.Close()
             Catch
                 _Error(NBXError.NBXERROR_NBXBADRESPONSE)
-                result = String.Empty : Return result
+                Return String.Empty
             End Try
             startPos = page.IndexOf("<p id=""serialnumber"">")
             If startPos = -1 Then
@@ -1006,8 +968,7 @@ Public Class SerialSource
             Try
                 syshostResponse = Request.GetResponse
             Catch
-                result = String.Empty
-                Return result
+                Return String.Empty
             End Try
             Try
                 syshostStream = syshostResponse.GetResponseStream()
@@ -1016,7 +977,7 @@ Public Class SerialSource
                 syshostResponse.Close()
             Catch
                 _Error(NBXError.NBXERROR_NBXBADRESPONSE)
-                result = String.Empty : Return result
+                Return String.Empty
             End Try
             serial = Regex.Match(syshostText, "Serial Number: (.+)").Groups(1).ToString
             If serial.Length < 10 Then
@@ -1039,7 +1000,7 @@ Public Class SerialSource
         Dim responseStream As Stream
         Dim reader As StreamReader
         Dim response As HttpWebResponse
-        Dim offset As Object
+        Dim offset As Integer
         Dim fields As String()
         Dim index As Integer
 
@@ -1082,12 +1043,12 @@ Public Class SerialSource
 
         'kill all carriage returns, tabs, nulls, and the section markers
         data = data.Replace(vbCrLf, String.Empty)
-        data = data.Replace(Chr(9), ",")
+        data = data.Replace(vbTab, ",")
         data = data.Substring(1, data.Length - 1)
 
         'parse records
         Dim separators As Char()
-        separators = {Chr(60)}
+        separators = {"<"c}
 
 
         Dim records As String()
@@ -1097,7 +1058,7 @@ Public Class SerialSource
 
         index = 0
         For Each record In records
-            separators = {Chr(59)}
+            separators = {";"c}
 
             fields = record.Split(separators)
             offset = fields(0).IndexOf("'") + 1
@@ -1142,7 +1103,7 @@ Public Class SerialSource
         Dim responseStream As Stream
         Dim reader As StreamReader
         Dim response As HttpWebResponse
-        Dim offset As Object
+        Dim offset As Integer
         Dim fields As String()
         Dim index As Integer
 
@@ -1185,12 +1146,12 @@ Public Class SerialSource
 
         'kill all carriage returns, tabs, nulls, and the section markers
         data = data.Replace(vbCrLf, String.Empty)
-        data = data.Replace(Chr(9), ",")
+        data = data.Replace(vbTab, ",")
         data = data.Substring(1, data.Length - 1)
 
         'parse records
         Dim separators As Char()
-        separators = {Chr(60)}
+        separators = {"<"c}
 
 
         Dim records As String()
@@ -1289,7 +1250,6 @@ Public Class SerialSource
 
     Private Function _GetVersion() As NBXError
         ' Checks the version on the NBX
-        Dim Value As NBXError = NBXError.NBXERROR_OK
         Dim text, url As String
 
         If _Address = String.Empty Then Return NBXError.NBXERROR_NEEDMOREINFO
@@ -1313,10 +1273,9 @@ Public Class SerialSource
         ' This is a little hairy, but using a regex, these two bits are all we need
         ' because we do absolutely nothing with the data other than check the version.
         ' 
-        Dim versionText As String = _
+        _Version = _
             Regex.Match(text, "NBX</manufacturer></td>\s*<td class=""c\S*"" align=""center"" valign=""top"" width=""\d*"">\s*<div class=""cm\S*"">\s*(.*)</div>").Groups(1).ToString.Trim
-        _Version = versionText
-        Return Value
+        Return NBXError.NBXERROR_OK
 
     End Function
 
@@ -1335,8 +1294,6 @@ Public Class SerialSource
     Private Sub _LoadArchive()
         ' Reads the archive file
         Dim i As Integer = 0
-        Dim upper As Integer
-        Dim slot As Integer
 
         Dim fileBytes As Byte() = My.Computer.FileSystem.ReadAllBytes("c:\nbxcalldata.dat")
         Dim header(50), countBytes(50) As Byte  'Header and record count for call data 
@@ -1371,9 +1328,7 @@ Public Class SerialSource
         fields(7) = blank.Clone
 
 
-        upper = _CallDataArray.GetUpperBound(0)
-
-        For i = 0 To upper
+        For i = 0 To _CallDataArray.GetUpperBound(0)
 
             Buffer.BlockCopy(fileBytes, offset, fields(0), 0, 50)
             offset += 50
@@ -1392,15 +1347,14 @@ Public Class SerialSource
             Buffer.BlockCopy(fileBytes, offset, fields(7), 0, 50)
             offset += 50
 
-            slot = i
-            _CallDataArray(slot).authCode = ASCII.GetString(fields(0)).Replace(Chr(0), String.Empty)
-            _CallDataArray(slot).OriginatingExtension = ASCII.GetString(fields(1)).Replace(Chr(0), String.Empty)
-            _CallDataArray(slot).OriginatingName = ASCII.GetString(fields(2)).Replace(Chr(0), String.Empty)
-            _CallDataArray(slot).PartyCalled = ASCII.GetString(fields(3)).Replace(Chr(0), String.Empty)
-            _CallDataArray(slot).secondDuration = CInt(ASCII.GetString(fields(4)).Replace(Chr(0), String.Empty))
-            _CallDataArray(slot).startTime = (DateTime.FromBinary(CLng(ASCII.GetString(fields(5)).Replace(Chr(0), String.Empty))))
-            _CallDataArray(slot).theType = CInt(ASCII.GetString(fields(6)).Replace(Chr(0), String.Empty))
-            _CallDataArray(slot).DestinationExtension = ASCII.GetString(fields(7)).Replace(Chr(0), String.Empty)
+            _CallDataArray(i).authCode = ASCII.GetString(fields(0)).Replace(vbNullChar, String.Empty)
+            _CallDataArray(i).OriginatingExtension = ASCII.GetString(fields(1)).Replace(vbNullChar, String.Empty)
+            _CallDataArray(i).OriginatingName = ASCII.GetString(fields(2)).Replace(vbNullChar, String.Empty)
+            _CallDataArray(i).PartyCalled = ASCII.GetString(fields(3)).Replace(vbNullChar, String.Empty)
+            _CallDataArray(i).secondDuration = CInt(ASCII.GetString(fields(4)).Replace(vbNullChar, String.Empty))
+            _CallDataArray(i).startTime = (DateTime.FromBinary(CLng(ASCII.GetString(fields(5)).Replace(vbNullChar, String.Empty))))
+            _CallDataArray(i).theType = CInt(ASCII.GetString(fields(6)).Replace(vbNullChar, String.Empty))
+            _CallDataArray(i).DestinationExtension = ASCII.GetString(fields(7)).Replace(vbNullChar, String.Empty)
 
         Next
 
@@ -1460,7 +1414,6 @@ Public Class SerialSource
     End Function
 
     Friend Function UploadSpeedDials(ByVal dials As SpeedDialType()) As NBXError
-        Dim speedDial As SpeedDialType
         Dim iDialcode As Integer
 
         Dim client As WebClient
@@ -1473,18 +1426,17 @@ Public Class SerialSource
         iDialcode = 100
 
         For Each dial As SpeedDialType In dials
-            speedDial = dial
             Try
                 client = New WebClient
                 client.Credentials = New NetworkCredential("admin", _AdminPassword)
-                If Not speedDial.Number = String.Empty Then
+                If Not dial.Number = String.Empty Then
                     url = String.Concat( _
                         "http://", _
                         _Address, _
                         "/spdialconfig.acs?x=", iDialcode, _
-                        "&AA=#", speedDial.Number, _
-                        "&N=", speedDial.AccountCode, _
-                        "&C=", speedDial.Comment.Replace(" ", "\x20"), _
+                        "&AA=#", dial.Number, _
+                        "&N=", dial.AccountCode, _
+                        "&C=", dial.Comment.Replace(" ", "\x20"), _
                         "&action=Update")
                     url = url.Replace("#", "NUM3NUM")
 
@@ -1517,14 +1469,11 @@ Public Class SerialSource
     End Function
 
     Friend Function UploadAccountCodes(ByVal codes() As AccountCodeType) As NBXError
-        Dim Value As NBXError = NBXError.NBXERROR_OK
-        Dim accountCode As AccountCodeType
         Dim Count As Integer = 0
         Dim Client As WebClient
         Dim publicFlag As String
         Dim uploadClient As WebClient
         Dim currentState As NBXError
-        Dim urlParts As String()
 
         If (_AdminPassword = "") Or _
             (_Address = "") Or _
@@ -1542,17 +1491,13 @@ Public Class SerialSource
             ' Delete all existing account codes.
 
             For Each existingCode As AccountCodeType In _AccountCodeArray
-                accountCode = existingCode
 
                 Try
                     Client = New WebClient
                     Client.Credentials = New NetworkCredential("admin", _AdminPassword)
-                    urlParts = {"http://", _Address, "/acctcodeconfig.acs?action=delete&name=", accountCode.Code, "&action=Update"}
-
-                    Client.DownloadString(String.Concat(urlParts))
+                    Client.DownloadString("http://" & _Address & "/acctcodeconfig.acs?action=delete&name=" & existingCode.Code & "&action=Update")
                 Catch
-                    Value = NBXError.NBXERROR_NBXBADRESPONSE
-                    Return Value
+                    Return NBXError.NBXERROR_NBXBADRESPONSE
                 End Try
 
             Next
@@ -1560,7 +1505,6 @@ Public Class SerialSource
         _AccountCodeArray = codes.Clone
         ' Send the account codes
         For Each newCode As AccountCodeType In _AccountCodeArray
-            accountCode = newCode
 
 
             If Not newCode.isPublic Then
@@ -1573,13 +1517,10 @@ Public Class SerialSource
             Try
                 uploadClient = New WebClient
                 uploadClient.Credentials = New NetworkCredential("admin", _AdminPassword)
-                urlParts = {"http://", _Address, "/acctcodeconfig.acs?action=add&name=", accountCode.Code, "&N=", accountCode.Name.Replace(" ", "\x20"), _
-                                    "&D=", accountCode.Description.Replace(" ", "\x20"), publicFlag, "&action=Update"}
-
-                uploadClient.DownloadString(String.Concat(urlParts))
+                uploadClient.DownloadString("http://" & _Address & "/acctcodeconfig.acs?action=add&name=" & newCode.Code & "&N=" & newCode.Name.Replace(" ", "\x20") & _
+                                    "&D=" & newCode.Description.Replace(" ", "\x20") & publicFlag & "&action=Update")
             Catch
-                Value = NBXError.NBXERROR_NBXBADRESPONSE
-                Return Value
+                Return NBXError.NBXERROR_NBXBADRESPONSE
             End Try
 
 
@@ -1683,8 +1624,7 @@ Public Class SerialSource
             ' of the responder in Address. The App should watch for change of state on IsAddressFound
             ' to do something meaningful. 
 
-            Dim state As New FinderState()
-            state = CType(result.AsyncState, FinderState)
+            Dim state As FinderState = CType(result.AsyncState, FinderState)
 
 
             With state

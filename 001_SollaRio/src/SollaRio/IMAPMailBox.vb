@@ -76,7 +76,7 @@ Public Class IMAPMailBox : Implements IDisposable
     ''' </summary>
     Public Sub New(ByVal username As String, ByVal password As String, ByVal server As String, ByVal mailboxpath As String,
                    ByVal checkfornewmessages As Boolean, ByVal cacheprefix As String, ByVal MailCheckInterval As Integer)
-        Me.m_status_ = IMAPSTATUS.IMAP_STATUS_BUSY
+        Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_BUSY
         RemoteMailServer = server
         RemoteMailServerPort = mailboxpath
         m_checkfornewmessages = checkfornewmessages
@@ -84,7 +84,7 @@ Public Class IMAPMailBox : Implements IDisposable
         m_password = password.Trim
         mp_uid = cacheprefix & username & Resources3.StringDecoder.GetDecodedString(3, Nothing)
         Me.LoadNow()
-        m_status_ = IMAPSTATUS.IMAP_STATUS_READY
+        CurrentStatus = IMAPSTATUS.IMAP_STATUS_READY
 
         StartUpdateCycle() 'start a new thread with the reader in it
         If Not (m_checkfornewmessages = True) Then
@@ -151,7 +151,7 @@ Public Class IMAPMailBox : Implements IDisposable
     ''' Every assignment raises StatusChanged, including from the worker thread and when the value
     ''' is unchanged.
     ''' </summary>
-    Private Property m_status_() As IMAPSTATUS
+    Private Property CurrentStatus() As IMAPSTATUS
         Get
             Return m_status
         End Get
@@ -167,7 +167,7 @@ Public Class IMAPMailBox : Implements IDisposable
     End Property
     Friend ReadOnly Property StatusSnapshot() As IMAPSTATUS
         Get
-            Return m_status_
+            Return CurrentStatus
         End Get
     End Property
 #End Region
@@ -196,17 +196,17 @@ Public Class IMAPMailBox : Implements IDisposable
         Dim toptions As MatchCollection = Nothing
         Dim tempmessage As message = Nothing
         Dim server_mailbox_readonly As Boolean = False
-        Dim i_ As Integer = Int32.MaxValue
+        Dim mini As Integer = Int32.MaxValue
         Dim maxi As Integer = Int32.MinValue
-        If Not (Me.m_status_ = IMAPSTATUS.IMAP_STATUS_READY) Or m_Disposed Then Exit Sub
-        m_status_ = IMAPSTATUS.IMAP_STATUS_BUSY
+        If Not (Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_READY) Or m_Disposed Then Exit Sub
+        CurrentStatus = IMAPSTATUS.IMAP_STATUS_BUSY
         ' Queued deletions go out first, so the UID list fetched below already excludes them.
         If DeletionBuffer.Count > 0 Then
             Me.FireDeletions(DeletionBuffer)
         End If
         Reader = New Telnet(RemoteMailServer, CInt(RemoteMailServerPort), False)
         If Not Reader.Connect Then
-            Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR
+            Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR
             m_lasterr = IMAPERROR.IMAP_ERROR_CANTCONNECT
             RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_CANTCONNECT)
             Me.Dispose()
@@ -217,7 +217,7 @@ Public Class IMAPMailBox : Implements IDisposable
             .Login(Resources3.StringDecoder.GetDecodedString(6, Nothing), Resources3.StringDecoder.GetDecodedString(7, Nothing) & Me.m_username & Resources3.StringDecoder.GetDecodedString(8, Nothing) & m_password)
             ' Only the result of this second Login decides whether the credentials count as bad.
             If Not .Login(Resources3.StringDecoder.GetDecodedString(9, Nothing), Resources3.StringDecoder.GetDecodedString(10, Nothing)) Then
-                Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR
+                Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR
                 m_lasterr = IMAPERROR.IMAP_ERROR_BADCRDENTIALS
                 RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_BADCRDENTIALS)
                 Me.Dispose()
@@ -229,7 +229,7 @@ Public Class IMAPMailBox : Implements IDisposable
 
         ' A reply equal to decoded string 0 is treated as a panic: the error is recorded and
         ' raised, and the box is disposed.
-        If direct = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR : m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_PANIC) : Me.Dispose() : Exit Sub
+        If direct = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR : m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_PANIC) : Me.Dispose() : Exit Sub
 
 
         ' LastWriteFails counts consecutive read-only replies and is shared with FireDeletions. It
@@ -279,7 +279,7 @@ Public Class IMAPMailBox : Implements IDisposable
             Next
             Call Me.ClearBlocked(unreadMessages)
         End If
-        ' i_ and maxi track the lowest and highest UID seen, which bound the range used by the
+        ' mini and maxi track the lowest and highest UID seen, which bound the range used by the
         ' flag push below.
         For i = 1 To inboxSize
             'first, find the uid
@@ -288,8 +288,8 @@ Public Class IMAPMailBox : Implements IDisposable
             If tmp_msg > maxi Then
                 maxi = CInt(tmp_msg)
             End If
-            If tmp_msg < i_ Then
-                i_ = CInt(tmp_msg)
+            If tmp_msg < mini Then
+                mini = CInt(tmp_msg)
             End If
             If Not (tprev = -1) Then '-1 is not found
                 newm.Remove(CInt(tmp_msg))
@@ -323,7 +323,7 @@ Public Class IMAPMailBox : Implements IDisposable
 
                 ' Unlike the earlier panic, this exits without disposing. The message is not added
                 ' and the status stays ERROR.
-                If direct = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR : m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_PANIC) : Exit Sub
+                If direct = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR : m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_PANIC) : Exit Sub
 
                 ' A newly fetched unread message forces a flag push at the end of this cycle.
                 If tempmessage.hasbeenRead = False Then
@@ -340,15 +340,15 @@ Public Class IMAPMailBox : Implements IDisposable
         ' so a pending push is retried on the next cycle after a read-only one.
         If Not (server_mailbox_readonly) Then 'if its in read-only mode we cant talk to the server
             If Me.dirty Then
-                ' When every message is unread, one command over the UID range i_..maxi covers all
+                ' When every message is unread, one command over the UID range mini..maxi covers all
                 ' of them. Otherwise a range command is sent first, then one command per unread
                 ' UID. Example: UIDs 10..14 with 12 unread sends the range 10:14, then a command
                 ' for 12 alone.
                 If unreadMessages.Count >= inboxSize Then
-                    Reader.Exec(Resources3.StringDecoder.GetDecodedString(32, Nothing) & i_ & Resources3.StringDecoder.GetDecodedString(33, Nothing) & maxi & Resources3.StringDecoder.GetDecodedString(34, Nothing))
+                    Reader.Exec(Resources3.StringDecoder.GetDecodedString(32, Nothing) & mini & Resources3.StringDecoder.GetDecodedString(33, Nothing) & maxi & Resources3.StringDecoder.GetDecodedString(34, Nothing))
                     Reader.WaitFor(0, Resources3.StringDecoder.GetDecodedString(35, Nothing))
                 Else
-                    Reader.Exec(Resources3.StringDecoder.GetDecodedString(32, Nothing) & i_ & Resources3.StringDecoder.GetDecodedString(33, Nothing) & maxi & Resources3.StringDecoder.GetDecodedString(36, Nothing))
+                    Reader.Exec(Resources3.StringDecoder.GetDecodedString(32, Nothing) & mini & Resources3.StringDecoder.GetDecodedString(33, Nothing) & maxi & Resources3.StringDecoder.GetDecodedString(36, Nothing))
                     Reader.WaitFor(0, Resources3.StringDecoder.GetDecodedString(35, Nothing))
                     While unreadMessages.Count > 0
                         Reader.Exec(Resources3.StringDecoder.GetDecodedString(32, Nothing) & unreadMessages.Item(0) & Resources3.StringDecoder.GetDecodedString(34, Nothing))
@@ -366,7 +366,6 @@ Public Class IMAPMailBox : Implements IDisposable
         ' Removes each cached message the server no longer lists. A pending deletion for it is
         ' dropped from DeletionBuffer, because it is already gone.
         While i <= newm.Count - 1
-            Me.ComputeArrayPosition(newm.Item(i))
             Messages.RemoveAt(ComputeArrayPosition(newm.Item(i)))
             If DeletionBuffer.Contains(newm.Item(i)) Then
                 DeletionBuffer.Remove(newm.Item(i))
@@ -374,7 +373,7 @@ Public Class IMAPMailBox : Implements IDisposable
             RaiseEvent MessageDeleted(newm.Item(i))
             i += 1
         End While
-        m_status_ = IMAPSTATUS.IMAP_STATUS_READY
+        CurrentStatus = IMAPSTATUS.IMAP_STATUS_READY
 
     End Sub
 #End Region
@@ -386,25 +385,25 @@ Public Class IMAPMailBox : Implements IDisposable
     ''' </summary>
     Private Function FireDeletions(ByRef ToDelete As Generic.List(Of Integer)) As IMAPERROR
         Dim pos As Integer = 0
-        Dim curstat As IMAPSTATUS = Me.m_status_
+        Dim curstat As IMAPSTATUS = Me.CurrentStatus
         Dim ToSave As Boolean = False
-        m_status_ = IMAPSTATUS.IMAP_STATUS_BUSY
+        CurrentStatus = IMAPSTATUS.IMAP_STATUS_BUSY
         Reader = New Telnet(RemoteMailServer, CInt(RemoteMailServerPort), False)
         If Not Me.Reader.Connect Then
             m_lasterr = IMAPERROR.IMAP_ERROR_CANTCONNECT
-            Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR
+            Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR
             Return m_lasterr
         End If
         With Reader
             .Login(Resources3.StringDecoder.GetDecodedString(6, Nothing), Resources3.StringDecoder.GetDecodedString(7, Nothing) & Me.m_username & Resources3.StringDecoder.GetDecodedString(8, Nothing) & m_password)
             If Not .CheckLogin(Resources3.StringDecoder.GetDecodedString(9, Nothing), Resources3.StringDecoder.GetDecodedString(10, Nothing)) Then
                 m_lasterr = IMAPERROR.IMAP_ERROR_BADCRDENTIALS
-                Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR
+                Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR
                 Return m_lasterr
             End If
             .WaitFor(0, Resources3.StringDecoder.GetDecodedString(9, Nothing))
             Dim tmpdir As String = .Response
-            If tmpdir = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : Me.m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR : Return m_lasterr
+            If tmpdir = Resources3.StringDecoder.GetDecodedString(0, Nothing) Then m_lasterr = IMAPERROR.IMAP_ERROR_PANIC : Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR : Return m_lasterr
 
             If tmpdir.ToLower.Contains(Resources3.StringDecoder.GetDecodedString(11, Nothing)) Then 'Mailbox is read-only
                 'Server is configured to only read mailboxes
@@ -422,7 +421,7 @@ Public Class IMAPMailBox : Implements IDisposable
                 DeletionBuffer = ToDelete
                 m_lasterr = IMAPERROR.IMAP_ERROR_MAILBOXREADONLY
                 RaiseEvent ErrorEvent(IMAPERROR.IMAP_ERROR_MAILBOXREADONLY)
-                m_status_ = curstat
+                CurrentStatus = curstat
                 Return IMAPERROR.IMAP_ERROR_OK
             Else
                 LastWriteFails = 0
@@ -449,7 +448,7 @@ Public Class IMAPMailBox : Implements IDisposable
             .Exec(Resources3.StringDecoder.GetDecodedString(37, Nothing))
             m_lasterr = IMAPERROR.IMAP_ERROR_OK
             ToDelete.Clear()
-            m_status_ = curstat
+            CurrentStatus = curstat
 
         End With
     End Function
@@ -481,12 +480,12 @@ Public Class IMAPMailBox : Implements IDisposable
         If m_Disposed Then Exit Sub
         m_Disposed = True
         Dim timeout As Integer = 0
-        While Not (Me.m_status_ = IMAPSTATUS.IMAP_STATUS_READY)
+        While Not (Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_READY)
             Thread.Sleep(200)
             timeout += 200
             If timeout = 1400 Then Exit While
         End While
-        Me.m_status_ = IMAPSTATUS.IMAP_STATUS_DISPOSED
+        Me.CurrentStatus = IMAPSTATUS.IMAP_STATUS_DISPOSED
         If UpdateThread IsNot Thread.CurrentThread Then UpdateThread.Abort() 'Abort the thread, unless this is it
         If Reader.Connect Then
             Reader.GetDir(Resources3.StringDecoder.GetDecodedString(39, Nothing), False)
@@ -597,10 +596,10 @@ Public Class IMAPMailBox : Implements IDisposable
         Dim mReader As IO.BinaryReader = Nothing
 
         If Not (My.Computer.FileSystem.FileExists(mp_uid)) Then Exit Sub 'No file = no messages?
-        Dim mStream As Object = New IO.FileStream(mp_uid, IO.FileMode.Open)
+        Dim mStream As IO.FileStream = New IO.FileStream(mp_uid, IO.FileMode.Open)
 
         Try
-            mReader = New IO.BinaryReader(CType(mStream, IO.Stream))
+            mReader = New IO.BinaryReader(mStream)
             Messages = ReadCache(mReader) 'read the message store
             CallByName(mStream, Resources3.StringDecoder.GetDecodedString(53, Nothing), CallType.Method)
             For Each m As message In Messages
@@ -733,12 +732,12 @@ Public Class IMAPMailBox : Implements IDisposable
     ''' ended in ERROR.
     ''' </summary>
     Friend Function RefreshNow() As IMAPERROR
-        If Not (m_status_ = IMAPSTATUS.IMAP_STATUS_READY) Then Return IMAPERROR.IMAP_ERROR_INPROGRESS
+        If Not (CurrentStatus = IMAPSTATUS.IMAP_STATUS_READY) Then Return IMAPERROR.IMAP_ERROR_INPROGRESS
         StartUpdateCycle()
-        While m_status_ = IMAPSTATUS.IMAP_STATUS_BUSY
+        While CurrentStatus = IMAPSTATUS.IMAP_STATUS_BUSY
             Thread.Sleep(350)
         End While
-        If Not (m_status_ = IMAPSTATUS.IMAP_STATUS_ERROR) Then Return IMAPERROR.IMAP_ERROR_OK
+        If Not (CurrentStatus = IMAPSTATUS.IMAP_STATUS_ERROR) Then Return IMAPERROR.IMAP_ERROR_OK
         RaiseEvent ErrorEvent(CurrentError)
         Return CurrentError
     End Function
@@ -752,7 +751,7 @@ Public Class IMAPMailBox : Implements IDisposable
         Try
             UpdateThread.Start()
             ' If Reload exits without changing the status, this loop never ends.
-            While m_status_ = IMAPSTATUS.IMAP_STATUS_READY
+            While CurrentStatus = IMAPSTATUS.IMAP_STATUS_READY
                 Thread.Sleep(100)
             End While
 

@@ -340,17 +340,17 @@ Public Class MainForm
             Dim oJ As Outlook.JournalItem
             If IsNothing(oCt) Then
                 'Contact not found
-                Dim foo As Outlook.ContactItem = oApp.CreateItem(2)
-                foo.BusinessTelephoneNumber = lastPhone
+                Dim newContact As Outlook.ContactItem = oApp.CreateItem(2)
+                newContact.BusinessTelephoneNumber = lastPhone
 
                 oJ = oApp.CreateItem(4)
                 oJ.Subject = "Phone call from " & lastPhone
                 oJ.Type = "Phone call"
-                oJ.Companies = foo.Companies
+                oJ.Companies = newContact.Companies
                 oJ.Start = Now
                 oJ.Body = "[Phone call at " & Now.ToShortDateString & " " & Now.ToShortTimeString & "]" & vbCrLf
                 oJ.Save()
-                foo.Display(False)
+                newContact.Display(False)
             Else
                 'We found the contact that was calling earlier
                 'so show that contact in the contact editing window.

@@ -625,7 +625,7 @@ Public Class NbxPhone
             Dim NBXPhonePortalBaseRegKey As String = Globalization.NbxPhonePortalCat1
             Dim NBXPhonePortalBaseRegKey2 As String = Globalization.NullString
             Dim thisfar As String = Globalization.NullString
-            Dim subregeky As String = Globalization.NullString
+            Dim subregkey As String = Globalization.NullString
             Dim longdistanceaccess As String = Globalization.NullString
             Dim localaccess As String = Globalization.NullString
             Dim overrideprefix As String = Globalization.NullString
@@ -685,14 +685,14 @@ Public Class NbxPhone
                         ' The portal code names the subkey that holds the dialing values. A
                         ' missing key, an empty code or a missing subkey each fall back to dialing
                         ' the bare digits after a message box.
-                        subregeky = CStr(NBXPortalBaseKey.GetValue(Globalization.PortalCodeString, Globalization.NullString))
-                        NBXPhonePortalBaseRegKey2 = NBXPhonePortalBaseRegKey + Globalization.NbxRegKeySeparator + subregeky
+                        subregkey = CStr(NBXPortalBaseKey.GetValue(Globalization.PortalCodeString, Globalization.NullString))
+                        NBXPhonePortalBaseRegKey2 = NBXPhonePortalBaseRegKey + Globalization.NbxRegKeySeparator + subregkey
                         If Not (NBXPortalBaseKey Is Nothing) Then
                             NBXPortalBaseKey.Close()
                             NBXPortalBaseKey = Nothing
                         End If
 
-                        If subregeky = Globalization.NullString Then
+                        If subregkey = Globalization.NullString Then
                             ThisNumberType = PhoneNumberType.DialAsIs
                             ThisBaseNumber = NumericPhoneNumber
                             MsgBox(Globalization.NbxSubKeyBaseError, MsgBoxStyle.Exclamation, Globalization.NbxTitleError)

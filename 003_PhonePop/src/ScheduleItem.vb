@@ -101,18 +101,15 @@ Public Class ScheduleItem
     End Property
 
     Public Shared Function DefaultScheduleDisabled() As ScheduleItem
-        Dim myDisabledSchedule As ScheduleItem = New ScheduleItem("2:00pm", "1:59pm", "Disabled")
-        Return myDisabledSchedule
+        Return New ScheduleItem("2:00pm", "1:59pm", "Disabled")
     End Function
 
     Public Shared Function DefaultScheduleAlways() As ScheduleItem
         ' Inclusive bounds from midnight to 11:59pm cover every minute of the day.
-        Dim myAlwaysOnSchedule As ScheduleItem = New ScheduleItem("12:00am", "11:59pm", "Always")
-        Return myAlwaysOnSchedule
+        Return New ScheduleItem("12:00am", "11:59pm", "Always")
     End Function
     Public Shared Function DefaultScheduleAway() As ScheduleItem
-        Dim myAwaySchedule As ScheduleItem = New ScheduleItem("2:00pm", "1:59pm", "Away")
-        Return myAwaySchedule
+        Return New ScheduleItem("2:00pm", "1:59pm", "Away")
     End Function
     Private m_begin As Date = Nothing
     Private m_end As Date = Nothing

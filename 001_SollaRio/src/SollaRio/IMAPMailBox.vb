@@ -520,16 +520,14 @@ Public Class IMAPMailBox : Implements IDisposable
         Dim FromBase64 As attachment = Nothing
         Dim FromPlain As attachment = Nothing
         Dim FromQP As attachment = Nothing
-        Dim UpperBound As Integer = Nothing
         Try
             refinement = Regex.Matches(rawm, Resources3.StringDecoder.GetDecodedString(42, Nothing))
             re_boundarydetector = Resources3.StringDecoder.GetDecodedString(43, Nothing) & Regex.Escape(refinement.Item(refinement.Count - 1).Groups.Item(1).Value) & Resources3.StringDecoder.GetDecodedString(44, Nothing)
             sections = Regex.Split(rawm, re_boundarydetector)
             'go through every part looking for an attachment
             msg.m_body = Resources3.StringDecoder.GetDecodedString(0, Nothing)
-            UpperBound = sections.GetUpperBound(0)
 
-            For i = 1 To UpperBound
+            For i = 1 To sections.GetUpperBound(0)
                 Regex.Match(sections(i), Resources3.StringDecoder.GetDecodedString(cMIME, Nothing)).Groups(1).Value.Trim()
                 t_name = Regex.Match(sections(i), Resources3.StringDecoder.GetDecodedString(46, Nothing)).Groups(1).Value.Trim
                 t_mime_encoding = Regex.Match(sections(i), Resources3.StringDecoder.GetDecodedString(47, Nothing)).Groups(1).Value.Trim
